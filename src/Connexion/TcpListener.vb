@@ -246,7 +246,7 @@ Namespace Connexion
         ''' </summary>
         Private Sub BeginAcceptTcpClientCallBack(ByVal ar As IAsyncResult)
             Dim Client As Client = Nothing
-            Dim ClientTcp As TcpClient
+            Dim ClientTcp As System.Net.Sockets.TcpClient
             Dim NombreClients As Integer
             Dim NouvelleConnexion As Boolean = False
 
@@ -590,7 +590,7 @@ Namespace Connexion
         ''' </summary>
         Private Class Client
 
-            Public TcpClient As TcpClient
+            Public TcpClient As System.Net.Sockets.TcpClient
             Public Stream As NetworkStream
 
             'Buffer de stockage des octets en attente de lecture
@@ -602,7 +602,7 @@ Namespace Connexion
             'Informations sur le client 
             Public InfoClient As InfoClient
 
-            Public Sub New(ByVal ClientTcp As TcpClient, ByVal TailleBuffer As Integer, ByVal TailleBufferLecture As Integer)
+            Public Sub New(ByVal ClientTcp As System.Net.Sockets.TcpClient, ByVal TailleBuffer As Integer, ByVal TailleBufferLecture As Integer)
                 Me.TcpClient = ClientTcp
                 Stream = Me.TcpClient.GetStream
                 Buffer = New List(Of Byte)(TailleBuffer)
