@@ -122,6 +122,7 @@ Namespace Controles
 			' the shadowing setter ignores assignments.
 			MyBase.InterceptArrowKeys = False
 			Controls(1).Cursor = Cursors.Default
+			AddHandler Controls(1).MouseMove, AddressOf MouseMoveControl2
 
 			_Valeur = Date.MinValue
 			_Index = 0
