@@ -3,14 +3,6 @@ Imports System.Threading
 
 Public Class TcpTests
 
-    Private Shared Function Attendre(Condition As Func(Of Boolean)) As Boolean
-        Dim Limite As Date = Date.Now.AddSeconds(10)
-        While Not Condition() AndAlso Date.Now < Limite
-            Thread.Sleep(20)
-        End While
-        Return Condition()
-    End Function
-
     <Fact>
     Public Sub ListenerAndClientExchangeDataAndClose()
         Dim Serveur As New Connexion.TcpListener
@@ -32,14 +24,13 @@ Public Class TcpTests
         Assert.Equal(Client.IpLocaleEndPoint.Port, Distant.Port)
 
         Client.EnvoyerDonnees("bonjour")
-        Assert.True(Attendre(Function() Serveur.ObtenirBufferClient(Distant).Length = 7))
+        Assert.True(Attendre(Function() RecuServeur >= 1 AndAlso Serveur.ObtenirBufferClient(Distant).Length = 7))
         Assert.Equal("bonjour", Text.Encoding.UTF8.GetString(Serveur.ObtenirBufferClient(Distant)))
-        Assert.True(RecuServeur >= 1)
         Serveur.SupprimerBufferClient(Distant, 3)
         Assert.Equal("jour", Text.Encoding.UTF8.GetString(Serveur.ObtenirBufferClient(Distant)))
 
         Serveur.EnvoyerDonnees(New Byte() {1, 2, 3}, Distant)
-        Assert.True(Attendre(Function() Client.ObtenirBuffer().Length = 3))
+        Assert.True(Attendre(Function() RecuClient IsNot Nothing AndAlso Client.ObtenirBuffer().Length = 3))
         Assert.Equal(Serveur.PortLocal, RecuClient.Port)
         Client.SupprimerBuffer(1)
         Assert.Equal(New Byte() {2, 3}, Client.ObtenirBuffer())
