@@ -29,3 +29,39 @@ Friend Module Commun
     End Function
 
 End Module
+
+''' <summary>
+''' Windows Forms under Mono is bound to the thread that first uses it: every test that shows a
+''' control runs its body on this one thread.
+''' </summary>
+Friend Class FilUI
+    Private Shared ReadOnly _Taches As New Concurrent.BlockingCollection(Of Action)
+    Private Shared _Fil As Threading.Thread
+
+    Friend Shared Sub Executer(Corps As Action)
+        SyncLock _Taches
+            If _Fil Is Nothing Then
+                _Fil = New Threading.Thread(Sub()
+                                                For Each Tache In _Taches.GetConsumingEnumerable()
+                                                    Tache()
+                                                Next
+                                            End Sub) With {.IsBackground = True}
+                _Fil.SetApartmentState(Threading.ApartmentState.STA)
+                _Fil.Start()
+            End If
+        End SyncLock
+        Dim Erreur As Exception = Nothing
+        Dim Fin As New Threading.ManualResetEvent(False)
+        _Taches.Add(Sub()
+                        Try
+                            Corps()
+                        Catch ex As Exception
+                            Erreur = ex
+                        Finally
+                            Fin.Set()
+                        End Try
+                    End Sub)
+        Fin.WaitOne()
+        If Erreur IsNot Nothing Then Runtime.ExceptionServices.ExceptionDispatchInfo.Capture(Erreur).Throw()
+    End Sub
+End Class
