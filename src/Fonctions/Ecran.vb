@@ -14,7 +14,7 @@ Public Class Ecran
     ''' <remarks></remarks>
     Public Shared Sub FormVisible(ByVal Ecran As System.Windows.Forms.Screen, ByVal frm As System.Windows.Forms.Form, Optional ByVal Centrer As Boolean = False)
 
-        ' Rectangle is a structure, so the clamping below works on a copy of frm.Bounds.
+        ' Rectangle is a structure, so the clamping below works on a copy of frm.Bounds, applied at the end.
         Dim BoundsOriginal As Rectangle = frm.Bounds
 
         'Si la forme est partiellement en dehors de l'écran
@@ -28,6 +28,8 @@ Public Class Ecran
             BoundsOriginal.X = (Ecran.WorkingArea.Width - BoundsOriginal.Width) \ 2
             BoundsOriginal.Y = (Ecran.WorkingArea.Height - BoundsOriginal.Height) \ 2
         End If
+
+        frm.Bounds = BoundsOriginal
 
     End Sub
 
