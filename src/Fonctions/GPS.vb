@@ -378,7 +378,7 @@ Public Class GPS
         Lat_Moyen = (dLat1 + dLat2) / 2
 
         i = Tan(PI / 4.0 + dLat1 / 2.0)
-        ii = Tan(PI / 4.0 + dLon1 / 2.0)
+        ii = Tan(PI / 4.0 + dLat2 / 2.0)
         iii = Tan(PI / 4.0 + Lat_Moyen / 2.0)
         Long_Moyen = (dLon * Log(iii) + dLon1 * Log(ii) - dLon2 * Log(i)) / Log(ii / i)
 
