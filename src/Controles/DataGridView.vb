@@ -274,7 +274,7 @@ Public Class DataGridView
 
         ' Opens the list straight away for DropDownList combos, which accept no typed text.
         If e.Control.[GetType]() Is GetType(DataGridViewComboBoxEditingControl) Then
-            If TryCast(e.Control, ComboBox).DropDownStyle = ComboBoxStyle.DropDownList Then
+            If TryCast(e.Control, System.Windows.Forms.ComboBox).DropDownStyle = ComboBoxStyle.DropDownList Then
                 SendKeys.Send("{F4}")
             End If
         End If
