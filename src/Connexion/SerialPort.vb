@@ -231,19 +231,12 @@ Namespace Connexion
                 SyncLock _SyncObjet
                     If Not MyBase.BaseStream Is Nothing Then
                         LogInfo(TraceLevel.Verbose, "Envoi données (" & Taille & " Octets)")
-                        ' The write is asynchronous. A write error is handled in
-                        ' BeginWriteCallBack, which closes the connection.
-                        MyBase.BaseStream.BeginWrite(Octets, Index, Taille, AddressOf BeginWriteCallBack, Nothing)
+                        ' The write is synchronous: a stream without asynchronous I/O of its own
+                        ' (Mono's) queues BeginWrite behind the pending read. A write error
+                        ' closes the connection.
+                        MyBase.BaseStream.Write(Octets, Index, Taille)
                     End If
                 End SyncLock
-            Catch ex As Exception
-                TraceApp.Ecrire(TraceLevel.Info, ex)
-            End Try
-        End Sub
-
-        Private Sub BeginWriteCallBack(ar As IAsyncResult)
-            Try
-                MyBase.BaseStream.EndWrite(ar)
             Catch ex As Exception
                 TraceApp.Ecrire(TraceLevel.Info, ex)
                 If Not _FermetureEnCours Then
@@ -308,7 +301,7 @@ Namespace Connexion
 
         Protected Overrides Sub Dispose(disposing As Boolean)
             'Bug Desassemblage
-            Dim StreamInterne As Object = GetType(System.IO.Ports.SerialPort).GetField("internalSerialStream", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).GetValue(Me)
+            Dim StreamInterne As Object = GetType(System.IO.Ports.SerialPort).GetField("internalSerialStream", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic)?.GetValue(Me)
             If Not StreamInterne Is Nothing Then
                 Try : DirectCast(StreamInterne, System.IO.Stream).Dispose() : Catch : End Try
             End If
