@@ -330,7 +330,8 @@ Public Class HTTP
   Private Sub ExecuterRequete()
     ' Set before queueing, so TransfertEnCours is already True when Requete returns in
     ' asynchronous mode. In synchronous mode Requete returns only after TransfertTerminer has been
-    ' raised.
+    ' raised. A cancellation asked for an earlier request does not carry over to this one.
+    _AnnulerTransfert = False
     _TransfertEnCours = True
     If Not _Asynchrone Then
       ExecuterRequete(Nothing)
