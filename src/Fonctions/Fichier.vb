@@ -119,8 +119,8 @@ Namespace Fonctions
       Dim swFichier As StreamWriter = Nothing
       Try
         fsFichier = New FileStream(Fichier, System.IO.FileMode.OpenOrCreate, System.IO.FileAccess.Write, System.IO.FileShare.Read)
-        swFichier = New StreamWriter(fsFichier, Encodage)
         fsFichier.Seek(0, SeekOrigin.End)
+        swFichier = New StreamWriter(fsFichier, Encodage)
         swFichier.Write(Texte)
       Catch ex As Exception
 
