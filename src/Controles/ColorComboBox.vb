@@ -5,7 +5,7 @@ Namespace Controles
 ''' Owner-drawn list that shows a swatch and a name for each colour. Items are ColorItem objects
 ''' bound by Id (ARGB value) and Valeur (display text).
 ''' </summary>
-Public Class ColorComboBox : Inherits ComboBox
+Public Class ColorComboBox : Inherits System.Windows.Forms.ComboBox
 
     ''' <summary>
     ''' The base draw mode and style are set here because the shadowed DrawMode and DropDownStyle

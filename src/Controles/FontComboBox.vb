@@ -8,7 +8,7 @@ Namespace Controles
 	''' is set.
 	''' </summary>
 	Public Class FontComboBox
-		Inherits ComboBox
+		Inherits System.Windows.Forms.ComboBox
 		Private _MenuDeroule As Boolean
 		Private _UtiliserPoliceControl As Boolean
 		Private _UtiliserGdi As Boolean
