@@ -4,68 +4,64 @@ Public Class CalendarTests
 
     <Fact>
     Public Sub ReservationsShownInEachViewSelectedAndRemoved()
-        FilUI.Executer(Sub()
+        FilUI.SurFormulaire(Sub(Fenetre)
             Dim Agenda As New Calendar With {.Size = New Size(800, 1200), .Affichage = Calendar.EnumAffichage.Semaine}
             Dim Selections As Integer = 0
             AddHandler Agenda.SelectionChanged, Sub() Selections += 1
-            Dim Fenetre As Form = ControlesSaisieTests.Afficher(Agenda)
-            Try
-                Agenda.DateAffichee = New Date(2024, 5, 15)
-                Assert.Equal(7, (Agenda.DateFin - Agenda.DateDebut).TotalDays)
-                Assert.InRange(New Date(2024, 5, 15), Agenda.DateDebut, Agenda.DateFin)
+            Afficher(Fenetre, Agenda)
+            Agenda.DateAffichee = New Date(2024, 5, 15)
+            Assert.Equal(7, (Agenda.DateFin - Agenda.DateDebut).TotalDays)
+            Assert.InRange(New Date(2024, 5, 15), Agenda.DateDebut, Agenda.DateFin)
 
-                Agenda.AjouterReservation(New Date(2024, 5, 15, 9, 0, 0), New Date(2024, 5, 15, 10, 0, 0), "Réunion", Color.Blue)
-                Assert.Equal(0, Agenda.IndexSelection)
-                Assert.Equal(1, Selections)
+            Agenda.AjouterReservation(New Date(2024, 5, 15, 9, 0, 0), New Date(2024, 5, 15, 10, 0, 0), "Réunion", Color.Blue)
+            Assert.Equal(0, Agenda.IndexSelection)
+            Assert.Equal(1, Selections)
 
-                ' A daily series begun earlier fills every day of the week; a custom one every
-                ' two days stops after three occurrences.
-                Dim Quotidien As New Calendar.CalendarItem(New Date(2024, 5, 1, 8, 0, 0), New Date(2024, 5, 1, 8, 30, 0), "Café", Color.Brown) With {.Periodicite = Calendar.CalendarItem.EnumPeriodicite.TousLesJours}
-                Agenda.AjouterReservation(Quotidien)
-                Assert.Equal(7, Quotidien.DateDebutCalcule.Count)
-                Assert.Equal(Agenda.DateDebut.AddHours(8), Quotidien.DateDebutCalcule(0))
-                Dim Serie As New Calendar.CalendarItem(Agenda.DateDebut.AddHours(12), Agenda.DateDebut.AddHours(13), "Sport", Color.Green) With {
-                    .Periodicite = Calendar.CalendarItem.EnumPeriodicite.Personnaliser, .Repeter = 2,
-                    .Repetition = Calendar.CalendarItem.EnumRepetition.NombreFois, .RepetitionNombreFois = 3}
-                Agenda.AjouterReservation(Serie)
-                Assert.Equal({Agenda.DateDebut.AddHours(12), Agenda.DateDebut.AddHours(60), Agenda.DateDebut.AddHours(108)}, Serie.DateDebutCalcule)
+            ' A daily series begun earlier fills every day of the week; a custom one every
+            ' two days stops after three occurrences.
+            Dim Quotidien As New Calendar.CalendarItem(New Date(2024, 5, 1, 8, 0, 0), New Date(2024, 5, 1, 8, 30, 0), "Café", Color.Brown) With {.Periodicite = Calendar.CalendarItem.EnumPeriodicite.TousLesJours}
+            Agenda.AjouterReservation(Quotidien)
+            Assert.Equal(7, Quotidien.DateDebutCalcule.Count)
+            Assert.Equal(Agenda.DateDebut.AddHours(8), Quotidien.DateDebutCalcule(0))
+            Dim Serie As New Calendar.CalendarItem(Agenda.DateDebut.AddHours(12), Agenda.DateDebut.AddHours(13), "Sport", Color.Green) With {
+                .Periodicite = Calendar.CalendarItem.EnumPeriodicite.Personnaliser, .Repeter = 2,
+                .Repetition = Calendar.CalendarItem.EnumRepetition.NombreFois, .RepetitionNombreFois = 3}
+            Agenda.AjouterReservation(Serie)
+            Assert.Equal({Agenda.DateDebut.AddHours(12), Agenda.DateDebut.AddHours(60), Agenda.DateDebut.AddHours(108)}, Serie.DateDebutCalcule)
 
-                Agenda.Affichage = Calendar.EnumAffichage.Jour
-                Assert.Equal(New Date(2024, 5, 15), Agenda.DateDebut)
-                Assert.Equal(New Date(2024, 5, 16), Agenda.DateFin)
-                Assert.Single(Quotidien.DateDebutCalcule)
+            Agenda.Affichage = Calendar.EnumAffichage.Jour
+            Assert.Equal(New Date(2024, 5, 15), Agenda.DateDebut)
+            Assert.Equal(New Date(2024, 5, 16), Agenda.DateFin)
+            Assert.Single(Quotidien.DateDebutCalcule)
 
-                ' A click on the reservation's cell selects it, a click on an empty cell clears it.
-                Dim Grille As DataGridView = Agenda.Controls.OfType(Of DataGridView)().Single()
-                Grille.Refresh()
-                Cliquer(Grille, Grille.GetCellDisplayRectangle(0, 19, False))
-                Assert.Equal(0, Agenda.IndexSelection)
-                Cliquer(Grille, Grille.GetCellDisplayRectangle(0, 4, False))
-                Assert.Equal(-1, Agenda.IndexSelection)
-                Cliquer(Grille, Grille.GetCellDisplayRectangle(0, 18, False))
-                Assert.Equal(0, Agenda.IndexSelection)
-                Assert.Equal(New Date(2024, 5, 15, 9, 0, 0), Agenda.DateSelection)
+            ' A click on the reservation's cell selects it, a click on an empty cell clears it.
+            Dim Grille As DataGridView = Agenda.Controls.OfType(Of DataGridView)().Single()
+            Grille.Refresh()
+            Cliquer(Grille, Grille.GetCellDisplayRectangle(0, 19, False))
+            Assert.Equal(0, Agenda.IndexSelection)
+            Cliquer(Grille, Grille.GetCellDisplayRectangle(0, 4, False))
+            Assert.Equal(-1, Agenda.IndexSelection)
+            Cliquer(Grille, Grille.GetCellDisplayRectangle(0, 18, False))
+            Assert.Equal(0, Agenda.IndexSelection)
+            Assert.Equal(New Date(2024, 5, 15, 9, 0, 0), Agenda.DateSelection)
 
-                Agenda.Reservations(0).IdCalendrier = 42
-                Assert.Equal(42, Agenda.SupprimerReservation())
-                Assert.Equal(-1, Agenda.IndexSelection)
-                Assert.Equal(2, Agenda.Reservations.Count)
-                Assert.Equal(-1, Agenda.SupprimerReservation())
+            Agenda.Reservations(0).IdCalendrier = 42
+            Assert.Equal(42, Agenda.SupprimerReservation())
+            Assert.Equal(-1, Agenda.IndexSelection)
+            Assert.Equal(2, Agenda.Reservations.Count)
+            Assert.Equal(-1, Agenda.SupprimerReservation())
 
-                Agenda.Affichage = Calendar.EnumAffichage.Mois
-                Assert.Equal(42, (Agenda.DateFin - Agenda.DateDebut).TotalDays)
-                Assert.True(Agenda.DateDebut <= New Date(2024, 5, 1) AndAlso Agenda.DateFin > New Date(2024, 5, 31))
-                Grille.Refresh()
-            Finally
-                Fenetre.Close()
-            End Try
+            Agenda.Affichage = Calendar.EnumAffichage.Mois
+            Assert.Equal(42, (Agenda.DateFin - Agenda.DateDebut).TotalDays)
+            Assert.True(Agenda.DateDebut <= New Date(2024, 5, 1) AndAlso Agenda.DateFin > New Date(2024, 5, 31))
+            Grille.Refresh()
         End Sub)
     End Sub
 
     Private Shared Sub Cliquer(Grille As DataGridView, Cellule As Rectangle)
         Dim Centre As New Point(Cellule.X + Cellule.Width \ 2, Cellule.Y + Cellule.Height \ 2)
         Grille.CurrentCell = Grille(Grille.HitTest(Centre.X, Centre.Y).ColumnIndex, Grille.HitTest(Centre.X, Centre.Y).RowIndex)
-        ControlesSaisieTests.Appeler(Grille, "OnMouseDown", New MouseEventArgs(MouseButtons.Left, 1, Centre.X, Centre.Y, 0))
+        Appeler(Grille, "OnMouseDown", New MouseEventArgs(MouseButtons.Left, 1, Centre.X, Centre.Y, 0))
         Grille.Refresh()
     End Sub
 

@@ -1,7 +1,8 @@
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 ''' <summary>
-''' Helpers shared by the tests: the repository's folders, a scratch folder, waiting.
+''' Helpers shared by the tests: the repository's folders, a scratch folder, waiting, controls
+''' on a form.
 ''' </summary>
 Friend Module Commun
 
@@ -27,6 +28,19 @@ Friend Module Commun
         End While
         Return Condition()
     End Function
+
+    ''' <summary>Puts the control on the shown form and gives it the focus.</summary>
+    Friend Sub Afficher(Fenetre As Form, Controle As Control)
+        Fenetre.Controls.Add(Controle)
+        Application.DoEvents()
+        Controle.Focus()
+        Application.DoEvents()
+    End Sub
+
+    ''' <summary>Calls one of the control's protected methods, as Windows Forms dispatches to it.</summary>
+    Friend Sub Appeler(Controle As Control, Methode As String, Arguments As EventArgs)
+        Controle.GetType().GetMethod(Methode, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(Controle, {Arguments})
+    End Sub
 
 End Module
 
@@ -63,5 +77,18 @@ Friend Class FilUI
                     End Sub)
         Fin.WaitOne()
         If Erreur IsNot Nothing Then Runtime.ExceptionServices.ExceptionDispatchInfo.Capture(Erreur).Throw()
+    End Sub
+
+    ''' <summary>Runs Corps on the UI thread with a shown form, closed after.</summary>
+    Friend Shared Sub SurFormulaire(Corps As Action(Of Form))
+        Executer(Sub()
+                     Dim Fenetre As New Form With {.Size = New Size(600, 400), .StartPosition = FormStartPosition.Manual, .Location = New Point(0, 0)}
+                     Fenetre.Show()
+                     Try
+                         Corps(Fenetre)
+                     Finally
+                         Fenetre.Close()
+                     End Try
+                 End Sub)
     End Sub
 End Class

@@ -1,17 +1,6 @@
 Imports System.Net
-Imports System.Reflection
 
 Public Class ControlesSaisieTests
-
-    Friend Shared Function Afficher(Controle As Control) As Form
-        Dim Fenetre As New Form With {.Size = New Size(600, 400), .StartPosition = FormStartPosition.Manual, .Location = New Point(0, 0)}
-        Fenetre.Controls.Add(Controle)
-        Fenetre.Show()
-        Application.DoEvents()
-        Controle.Focus()
-        Application.DoEvents()
-        Return Fenetre
-    End Function
 
     ''' <summary>
     ''' Hands keys to the control as its text box does: KeyDown, then KeyPress for a character that
@@ -31,65 +20,53 @@ Public Class ControlesSaisieTests
         Next
     End Sub
 
-    Friend Shared Sub Appeler(Controle As Control, Methode As String, Arguments As EventArgs)
-        Controle.GetType().GetMethod(Methode, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(Controle, {Arguments})
-    End Sub
-
     Friend Shared Sub Molette(Controle As Control, Delta As Integer)
         Appeler(Controle, "OnMouseWheel", New MouseEventArgs(MouseButtons.None, 0, 5, 5, Delta))
     End Sub
 
     <Fact>
     Public Sub IpAddressControlEditsByKeys()
-        FilUI.Executer(Sub()
+        FilUI.SurFormulaire(Sub(Fenetre)
         Dim Adresse As New Controles.IpAddressControl With {.Width = 200}
         Dim Changements As Integer = 0
         AddHandler Adresse.ValueChanged, Sub() Changements += 1
-        Dim Fenetre As Form = Afficher(Adresse)
-        Try
-            Taper(Adresse, "192", Keys.Right, "168", Keys.Right, "1", Keys.Right, "25")
-            Assert.Equal("192.168.1.25", Adresse.Value.ToString)
-            Assert.Equal("192 . 168 . 001 . 025", Adresse.Text)
-            Assert.True(Changements >= 4)
-            Taper(Adresse, Keys.Up)
-            Assert.Equal("192.168.1.26", Adresse.Value.ToString)
-            Taper(Adresse, Keys.Left, Keys.Down)
-            Assert.Equal("192.168.0.26", Adresse.Value.ToString)
-            ' The control steps once and its base UpDownBase once more per notch.
-            Molette(Adresse, 120)
-            Assert.InRange(Adresse.Value.GetAddressBytes()(2), 1, 2)
-            Adresse.Value = IPAddress.Parse("10.0.0.1")
-            Assert.Equal("010 . 000 . 000 . 001", Adresse.Text)
-        Finally
-            Fenetre.Close()
-        End Try
+        Afficher(Fenetre, Adresse)
+        Taper(Adresse, "192", Keys.Right, "168", Keys.Right, "1", Keys.Right, "25")
+        Assert.Equal("192.168.1.25", Adresse.Value.ToString)
+        Assert.Equal("192 . 168 . 001 . 025", Adresse.Text)
+        Assert.True(Changements >= 4)
+        Taper(Adresse, Keys.Up)
+        Assert.Equal("192.168.1.26", Adresse.Value.ToString)
+        Taper(Adresse, Keys.Left, Keys.Down)
+        Assert.Equal("192.168.0.26", Adresse.Value.ToString)
+        ' The control steps once and its base UpDownBase once more per notch.
+        Molette(Adresse, 120)
+        Assert.InRange(Adresse.Value.GetAddressBytes()(2), 1, 2)
+        Adresse.Value = IPAddress.Parse("10.0.0.1")
+        Assert.Equal("010 . 000 . 000 . 001", Adresse.Text)
                        End Sub)
     End Sub
 
     <Fact>
     Public Sub DateTimeControlEditsTheFieldUnderTheCaret()
-        FilUI.Executer(Sub()
+        FilUI.SurFormulaire(Sub(Fenetre)
         Dim Horodatage As New Controles.DateTimeControl With {.Width = 300, .Format = "dd/MM/yyyy HH:mm"}
         Dim Changements As Integer = 0
         AddHandler Horodatage.ValueChanged, Sub() Changements += 1
-        Dim Fenetre As Form = Afficher(Horodatage)
-        Try
-            Horodatage.Value = New Date(2024, 1, 31, 10, 30, 0)
-            Assert.Equal("31/01/2024 10:30", Horodatage.Text)
-            Taper(Horodatage, Keys.Right, Keys.Up)
-            Assert.Equal(New Date(2024, 2, 29, 10, 30, 0), Horodatage.Value)
-            Assert.Equal(1, Changements)
-            Taper(Horodatage, Keys.Right, Keys.Right, Keys.Down)
-            Assert.Equal(New Date(2024, 2, 29, 9, 30, 0), Horodatage.Value)
-            Taper(Horodatage, Keys.Right, "45")
-            Assert.Equal(New Date(2024, 2, 29, 9, 45, 0), Horodatage.Value)
-            Molette(Horodatage, -120)
-            Assert.InRange(Horodatage.Value.Minute, 43, 44)
-            Taper(Horodatage, Keys.Left, Keys.Left, "2023")
-            Assert.Equal(New Date(2023, 2, 28), Horodatage.Value.Date)
-        Finally
-            Fenetre.Close()
-        End Try
+        Afficher(Fenetre, Horodatage)
+        Horodatage.Value = New Date(2024, 1, 31, 10, 30, 0)
+        Assert.Equal("31/01/2024 10:30", Horodatage.Text)
+        Taper(Horodatage, Keys.Right, Keys.Up)
+        Assert.Equal(New Date(2024, 2, 29, 10, 30, 0), Horodatage.Value)
+        Assert.Equal(1, Changements)
+        Taper(Horodatage, Keys.Right, Keys.Right, Keys.Down)
+        Assert.Equal(New Date(2024, 2, 29, 9, 30, 0), Horodatage.Value)
+        Taper(Horodatage, Keys.Right, "45")
+        Assert.Equal(New Date(2024, 2, 29, 9, 45, 0), Horodatage.Value)
+        Molette(Horodatage, -120)
+        Assert.InRange(Horodatage.Value.Minute, 43, 44)
+        Taper(Horodatage, Keys.Left, Keys.Left, "2023")
+        Assert.Equal(New Date(2023, 2, 28), Horodatage.Value.Date)
                        End Sub)
     End Sub
 

@@ -1,5 +1,4 @@
 Imports System.Drawing.Drawing2D
-Imports Appeler = Syvivex.ControlesSaisieTests
 
 Public Class ControlesTests
 
@@ -8,7 +7,7 @@ Public Class ControlesTests
         Dim Image As New Bitmap(Controle.Width, Controle.Height)
         Using g As Graphics = Graphics.FromImage(Image)
             g.Clear(Color.White)
-            Appeler.Appeler(Controle, Methode, New PaintEventArgs(g, New Rectangle(0, 0, Controle.Width, Controle.Height)))
+            Appeler(Controle, Methode, New PaintEventArgs(g, New Rectangle(0, 0, Controle.Width, Controle.Height)))
         End Using
         Return Image
     End Function
@@ -17,7 +16,7 @@ Public Class ControlesTests
     Private Shared Function DessinerElement(Controle As Control, Index As Integer) As Bitmap
         Dim Image As New Bitmap(200, 16)
         Using g As Graphics = Graphics.FromImage(Image)
-            Appeler.Appeler(Controle, "OnDrawItem", New DrawItemEventArgs(g, Controle.Font, New Rectangle(0, 0, 200, 16), Index, DrawItemState.None, Color.Black, Color.White))
+            Appeler(Controle, "OnDrawItem", New DrawItemEventArgs(g, Controle.Font, New Rectangle(0, 0, 200, 16), Index, DrawItemState.None, Color.Black, Color.White))
         End Using
         Return Image
     End Function
@@ -34,127 +33,119 @@ Public Class ControlesTests
 
     <Fact>
     Public Sub PickersHintItemsColoursAndFonts()
-        FilUI.Executer(Sub()
+        FilUI.SurFormulaire(Sub(Fenetre)
             Dim Choix As New Controles.ComboBox With {.Location = New Point(0, 0), .TexteInformation = "Rechercher", .ActiverTexteInformation = True}
             Dim Couleurs As New Controles.ColorComboBox With {.Location = New Point(0, 40)}
             Dim Polices As New Controles.FontComboBox With {.Location = New Point(0, 80)}
             Dim Saisie As New Controles.ColorTextBox With {.Location = New Point(0, 120)}
             Dim Bouton As New Button With {.Location = New Point(0, 160)}
-            Dim Fenetre As Form = Appeler.Afficher(Bouton)
+            Afficher(Fenetre, Bouton)
             Fenetre.Controls.AddRange(New Control() {Choix, Couleurs, Polices, Saisie})
-            Try
-                ' The hint shows while the box is empty and unfocused, and goes on focus.
-                Assert.True(Choix.TexteInformationAffiche)
-                Assert.Equal("Rechercher", Choix.Text)
-                Assert.Equal(Color.Gray, Choix.ForeColor)
-                Choix.Focus()
-                Application.DoEvents()
-                Assert.False(Choix.TexteInformationAffiche)
-                Assert.Equal("", Choix.Text)
+            ' The hint shows while the box is empty and unfocused, and goes on focus.
+            Assert.True(Choix.TexteInformationAffiche)
+            Assert.Equal("Rechercher", Choix.Text)
+            Assert.Equal(Color.Gray, Choix.ForeColor)
+            Choix.Focus()
+            Application.DoEvents()
+            Assert.False(Choix.TexteInformationAffiche)
+            Assert.Equal("", Choix.Text)
 
-                Choix.ChargerItems({"a", "b", "c"}, "b")
-                Assert.Equal("b", Choix.SelectedItem)
-                Choix.ChargerItems({"b", "d"}, "z")
-                Assert.Equal("b", Choix.SelectedItem)
-                Choix.ChargerItems({"e", "f"}, "z")
-                Assert.Equal(0, Choix.SelectedIndex)
+            Choix.ChargerItems({"a", "b", "c"}, "b")
+            Assert.Equal("b", Choix.SelectedItem)
+            Choix.ChargerItems({"b", "d"}, "z")
+            Assert.Equal("b", Choix.SelectedItem)
+            Choix.ChargerItems({"e", "f"}, "z")
+            Assert.Equal(0, Choix.SelectedIndex)
 
-                ' Image items are drawn with their image, indented by Retrait.
-                Choix.ImageList = ListeImages()
-                Choix.Items.Clear()
-                Choix.Items.Add(New ImageItem(1, "rouge", 0, 10))
-                Dim Dessin As Bitmap = DessinerElement(Choix, 0)
-                Assert.Equal(Color.Red.ToArgb, Dessin.GetPixel(12, 8).ToArgb)
-                Assert.NotEqual(Color.Red.ToArgb, Dessin.GetPixel(5, 8).ToArgb)
+            ' Image items are drawn with their image, indented by Retrait.
+            Choix.ImageList = ListeImages()
+            Choix.Items.Clear()
+            Choix.Items.Add(New ImageItem(1, "rouge", 0, 10))
+            Dim Dessin As Bitmap = DessinerElement(Choix, 0)
+            Assert.Equal(Color.Red.ToArgb, Dessin.GetPixel(12, 8).ToArgb)
+            Assert.NotEqual(Color.Red.ToArgb, Dessin.GetPixel(5, 8).ToArgb)
 
-                Couleurs.Couleur = Color.Red
-                Assert.Equal(Color.Red.ToArgb, Couleurs.Couleur.ToArgb)
-                Assert.Equal("Red", Couleurs.Text)
-                Assert.DoesNotContain(Couleurs.Items.Cast(Of ColorItem), Function(c) c.Valeur = "Transparent")
-                Assert.Equal(Color.Red.ToArgb, DessinerElement(Couleurs, Couleurs.SelectedIndex).GetPixel(10, 8).ToArgb)
-                Couleurs.CouleursAfficher = Controles.ColorComboBox.EnumCouleursCharger.Couleurs16
-                Assert.Equal(16, Couleurs.Items.Count)
-                Couleurs.CouleursAfficher = Controles.ColorComboBox.EnumCouleursCharger.CouleursVraie
-                Assert.Equal(216, Couleurs.Items.Count)
-                Couleurs.Couleur = Color.FromArgb(51, 0, 255)
-                Assert.Equal("3300FF", Couleurs.Text)
+            Couleurs.Couleur = Color.Red
+            Assert.Equal(Color.Red.ToArgb, Couleurs.Couleur.ToArgb)
+            Assert.Equal("Red", Couleurs.Text)
+            Assert.DoesNotContain(Couleurs.Items.Cast(Of ColorItem), Function(c) c.Valeur = "Transparent")
+            Assert.Equal(Color.Red.ToArgb, DessinerElement(Couleurs, Couleurs.SelectedIndex).GetPixel(10, 8).ToArgb)
+            Couleurs.CouleursAfficher = Controles.ColorComboBox.EnumCouleursCharger.Couleurs16
+            Assert.Equal(16, Couleurs.Items.Count)
+            Couleurs.CouleursAfficher = Controles.ColorComboBox.EnumCouleursCharger.CouleursVraie
+            Assert.Equal(216, Couleurs.Items.Count)
+            Couleurs.Couleur = Color.FromArgb(51, 0, 255)
+            Assert.Equal("3300FF", Couleurs.Text)
 
-                Assert.Equal(FontFamily.Families.Where(Function(f) f.IsStyleAvailable(FontStyle.Regular)).Select(Function(f) f.Name), Polices.Items.Cast(Of String))
-                Assert.Equal(0, Polices.SelectedIndex)
-                DessinerElement(Polices, 0)
+            Assert.Equal(FontFamily.Families.Where(Function(f) f.IsStyleAvailable(FontStyle.Regular)).Select(Function(f) f.Name), Polices.Items.Cast(Of String))
+            Assert.Equal(0, Polices.SelectedIndex)
+            DessinerElement(Polices, 0)
 
-                Dim Changements As Integer = 0
-                AddHandler Saisie.ColorChanged, Sub() Changements += 1
-                Saisie.Color = Color.FromArgb(&H12, &H34, &H56)
-                Assert.Equal("123456", Saisie.Text)
-                Assert.True(Changements >= 1)
-                Saisie.Controls(0).Text = "F"
-                Assert.Equal(Color.FromArgb(240, 0, 0), Saisie.Color)
-            Finally
-                Fenetre.Close()
-            End Try
+            Dim Changements As Integer = 0
+            AddHandler Saisie.ColorChanged, Sub() Changements += 1
+            Saisie.Color = Color.FromArgb(&H12, &H34, &H56)
+            Assert.Equal("123456", Saisie.Text)
+            Assert.True(Changements >= 1)
+            Saisie.Controls(0).Text = "F"
+            Assert.Equal(Color.FromArgb(240, 0, 0), Saisie.Color)
         End Sub)
     End Sub
 
     <Fact>
     Public Sub OtherControlsDrawAndTreeViewDoubleClickRule()
-        FilUI.Executer(Sub()
+        FilUI.SurFormulaire(Sub(Fenetre)
             Dim Etiquette As New Controles.Label With {.Size = New Size(100, 40), .Text = "", .AppliquerDegrade = True, .Couleur1 = Color.Red, .Couleur2 = Color.Blue, .Degrade = LinearGradientMode.Vertical, .AutoSize = True}
             Dim Liste As New Controles.ListBox With {.DrawMode = DrawMode.OwnerDrawFixed, .ImageList = ListeImages()}
             Dim Vue As New Controles.ListView With {.View = View.List, .CheckBoxes = True, .Size = New Size(200, 100)}
             Dim Calendrier As New Controles.MonthCalendar
             Dim Panneau As New Controles.FlowLayoutPanel With {.Size = New Size(50, 50), .UtiliserDegrade = True, .Couleur1 = Color.Black, .Couleur2 = Color.White}
             Dim Arbre As New Controles.TreeView With {.Size = New Size(200, 200)}
-            Dim Fenetre As Form = Appeler.Afficher(Etiquette)
+            Afficher(Fenetre, Etiquette)
             Fenetre.Controls.AddRange(New Control() {Liste, Vue, Calendrier, Panneau, Arbre})
-            Try
-                Assert.False(Etiquette.AutoSize)
-                Dim Degrade As Bitmap = Peindre(Etiquette, "OnPaint")
-                Assert.True(Degrade.GetPixel(50, 1).R > 200 AndAlso Degrade.GetPixel(50, 38).B > 200)
+            Assert.False(Etiquette.AutoSize)
+            Dim Degrade As Bitmap = Peindre(Etiquette, "OnPaint")
+            Assert.True(Degrade.GetPixel(50, 1).R > 200 AndAlso Degrade.GetPixel(50, 38).B > 200)
 
-                Liste.Items.Add(New ImageItem(1, "élément", 0))
-                Assert.Equal(Color.Red.ToArgb, DessinerElement(Liste, 0).GetPixel(8, 8).ToArgb)
+            Liste.Items.Add(New ImageItem(1, "élément", 0))
+            Assert.Equal(Color.Red.ToArgb, DessinerElement(Liste, 0).GetPixel(8, 8).ToArgb)
 
-                Dim Fond As Bitmap = Peindre(Panneau, "OnPaintBackground")
-                Assert.True(Fond.GetPixel(25, 1).R < 20 AndAlso Fond.GetPixel(25, 48).R > 230)
-                Panneau.UtiliserDegrade = False
-                Assert.Equal(Panneau.BackColor.ToArgb, Peindre(Panneau, "OnPaintBackground").GetPixel(25, 25).ToArgb)
+            Dim Fond As Bitmap = Peindre(Panneau, "OnPaintBackground")
+            Assert.True(Fond.GetPixel(25, 1).R < 20 AndAlso Fond.GetPixel(25, 48).R > 230)
+            Panneau.UtiliserDegrade = False
+            Assert.Equal(Panneau.BackColor.ToArgb, Peindre(Panneau, "OnPaintBackground").GetPixel(25, 25).ToArgb)
 
-                ' A click on an item's label toggles its check box.
-                Dim Element As ListViewItem = Vue.Items.Add("coché")
-                Dim Libelle As Rectangle = Element.GetBounds(ItemBoundsPortion.Label)
-                Appeler.Appeler(Vue, "OnMouseDown", New MouseEventArgs(MouseButtons.Left, 1, Libelle.X + 2, Libelle.Y + 2, 0))
-                Assert.True(Element.Checked)
-                Calendrier.SetDate(New Date(2024, 5, 15))
-                Calendrier.Refresh()
+            ' A click on an item's label toggles its check box.
+            Dim Element As ListViewItem = Vue.Items.Add("coché")
+            Dim Libelle As Rectangle = Element.GetBounds(ItemBoundsPortion.Label)
+            Appeler(Vue, "OnMouseDown", New MouseEventArgs(MouseButtons.Left, 1, Libelle.X + 2, Libelle.Y + 2, 0))
+            Assert.True(Element.Checked)
+            Calendrier.SetDate(New Date(2024, 5, 15))
+            Calendrier.Refresh()
 
-                ' A double click neither expands nor collapses when the rule is on.
-                Dim Un As TreeNode = Arbre.Nodes.Add("un"), Deux As TreeNode = Arbre.Nodes.Add("deux")
-                Un.Nodes.Add("un.1")
-                Deux.Nodes.Add("deux.1")
-                Arbre.EmpecherDevelopperReduireDoubleClic = True
-                Appeler.Appeler(Arbre, "OnMouseDown", New MouseEventArgs(MouseButtons.Left, 2, 5, 5, 0))
-                Un.Expand()
-                Assert.False(Un.IsExpanded)
-                Appeler.Appeler(Arbre, "OnMouseDown", New MouseEventArgs(MouseButtons.Left, 1, 5, 5, 0))
-                Un.Expand()
-                Assert.True(Un.IsExpanded)
-                Appeler.Appeler(Arbre, "OnMouseDown", New MouseEventArgs(MouseButtons.Left, 2, 5, 5, 0))
-                Un.Collapse()
-                Assert.True(Un.IsExpanded)
+            ' A double click neither expands nor collapses when the rule is on.
+            Dim Un As TreeNode = Arbre.Nodes.Add("un"), Deux As TreeNode = Arbre.Nodes.Add("deux")
+            Un.Nodes.Add("un.1")
+            Deux.Nodes.Add("deux.1")
+            Arbre.EmpecherDevelopperReduireDoubleClic = True
+            Appeler(Arbre, "OnMouseDown", New MouseEventArgs(MouseButtons.Left, 2, 5, 5, 0))
+            Un.Expand()
+            Assert.False(Un.IsExpanded)
+            Appeler(Arbre, "OnMouseDown", New MouseEventArgs(MouseButtons.Left, 1, 5, 5, 0))
+            Un.Expand()
+            Assert.True(Un.IsExpanded)
+            Appeler(Arbre, "OnMouseDown", New MouseEventArgs(MouseButtons.Left, 2, 5, 5, 0))
+            Un.Collapse()
+            Assert.True(Un.IsExpanded)
 
-                ' One top-level branch open at a time; a parent hands its selection to its first leaf.
-                Arbre.DevelopperNoeudReduireAutresNoeuds = True
-                Appeler.Appeler(Arbre, "OnMouseDown", New MouseEventArgs(MouseButtons.Left, 1, 5, 5, 0))
-                Un.Expand()
-                Deux.Expand()
-                Assert.False(Un.IsExpanded)
-                Arbre.EmpecherSelectionNoeudParent = True
-                Arbre.SelectedNode = Un
-                Assert.Equal("un.1", Arbre.SelectedNode.Text)
-            Finally
-                Fenetre.Close()
-            End Try
+            ' One top-level branch open at a time; a parent hands its selection to its first leaf.
+            Arbre.DevelopperNoeudReduireAutresNoeuds = True
+            Appeler(Arbre, "OnMouseDown", New MouseEventArgs(MouseButtons.Left, 1, 5, 5, 0))
+            Un.Expand()
+            Deux.Expand()
+            Assert.False(Un.IsExpanded)
+            Arbre.EmpecherSelectionNoeudParent = True
+            Arbre.SelectedNode = Un
+            Assert.Equal("un.1", Arbre.SelectedNode.Text)
         End Sub)
     End Sub
 
