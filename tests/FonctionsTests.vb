@@ -50,6 +50,10 @@ Public Class FonctionsTests
         Assert.Equal("26:03:04", Conversion.TimeSpanToString(Duree, "hh:mm:ss"))
         Assert.Equal("2:03:04", Conversion.TimeSpanToString(New TimeSpan(2, 3, 4), "[h]h:mm:ss"))
         Assert.Equal("02:03:04.000", Conversion.TimeSpanToString(New TimeSpan(2, 3, 4)))
+        ' A one-digit value with a lone specifier.
+        Assert.Equal("2", Conversion.TimeSpanToString(TimeSpan.FromHours(2), "[h]h"))
+        Assert.Equal("1", Conversion.TimeSpanToString(TimeSpan.FromMinutes(1), "[m]m"))
+        Assert.Equal("5", Conversion.TimeSpanToString(TimeSpan.FromSeconds(5), "[s]s"))
 
         Assert.Equal(-42, Conversion.StringToInteger("-42"))
         Assert.Equal(123, Conversion.StringToInteger("abc123def45"))

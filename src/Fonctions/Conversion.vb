@@ -269,7 +269,7 @@ Public Class Conversion
                     If Temps.Hours > 9 Or Format = "hh" Then
                         Return Temps.ToString("hh")
                     Else
-                        Return Temps.ToString("h")
+                        Return Temps.ToString("%h")
                     End If
                 Else
                     Return Math.Floor(Temps.TotalHours).ToString("0")
@@ -317,7 +317,7 @@ Public Class Conversion
                         If Temps.Minutes > 9 Or Format = "mm" Then
                             Return Temps.ToString("mm")
                         Else
-                            Return Temps.ToString("m")
+                            Return Temps.ToString("%m")
                         End If
                     Else
                         Return Temps.ToString("hh\:mm")
@@ -356,7 +356,7 @@ Public Class Conversion
                             If Temps.Seconds > 9 Or Format = "ss" Then
                                 Return Temps.ToString("ss")
                             Else
-                                Return Temps.ToString("s")
+                                Return Temps.ToString("%s")
                             End If
                         Else
                             Return Temps.ToString("mm\:ss")
