@@ -61,6 +61,10 @@ Public Class GPSTests
         Proche(GPS.PointMilieu(Depart, Arrivee), GPS.PointIntermediaire(Depart, Arrivee, 0.5), 0.000001)
         Proche(Depart, GPS.PointIntermediaire(Depart, Arrivee, 0), 0.000001)
         Proche(New Coordonnee(20, 29.6797), GPS.PointMilieuLoxodromique(New Coordonnee(10, 20), New Coordonnee(30, 40)))
+        ' Across the 180th meridian, both ways, and along one parallel.
+        Proche(New Coordonnee(20, 179.68), GPS.PointMilieuLoxodromique(New Coordonnee(10, 170), New Coordonnee(30, -170)))
+        Proche(New Coordonnee(20, 179.68), GPS.PointMilieuLoxodromique(New Coordonnee(30, -170), New Coordonnee(10, 170)))
+        Proche(New Coordonnee(20, 20), GPS.PointMilieuLoxodromique(New Coordonnee(20, 10), New Coordonnee(20, 30)))
 
         Proche(Arrivee, GPS.PointDestination(Depart, GPS.DistanceHaversine(Depart, Arrivee), GPS.Angle(Depart, Arrivee)), 0.00001)
         Proche(Arrivee, GPS.PointDestinationLoxodromique(Depart, GPS.DistanceLoxodromique(Depart, Arrivee), GPS.AngleLoxodromique(Depart, Arrivee)), 0.00001)

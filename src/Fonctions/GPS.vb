@@ -374,13 +374,20 @@ Public Class GPS
         dLon2 = ConvertirEnRadian(Coordonnee2.Longitude)
         dLon = ConvertirEnRadian(Coordonnee2.Longitude - Coordonnee1.Longitude)
 
-        If Abs(dLon) > PI Then dLon1 = dLon1 + (2.0 * PI)
+        If Abs(dLon) > PI Then
+            dLon1 = dLon1 + Sign(dLon) * 2.0 * PI
+            dLon = dLon2 - dLon1
+        End If
         Lat_Moyen = (dLat1 + dLat2) / 2
 
         i = Tan(PI / 4.0 + dLat1 / 2.0)
         ii = Tan(PI / 4.0 + dLat2 / 2.0)
         iii = Tan(PI / 4.0 + Lat_Moyen / 2.0)
-        Long_Moyen = (dLon * Log(iii) + dLon1 * Log(ii) - dLon2 * Log(i)) / Log(ii / i)
+        If ii = i Then
+            Long_Moyen = dLon1 + dLon / 2.0
+        Else
+            Long_Moyen = (dLon * Log(iii) + dLon1 * Log(ii) - dLon2 * Log(i)) / Log(ii / i)
+        End If
 
         Return (New CoordonneeLatLon(ConvertirEnDegres(Lat_Moyen), (ConvertirEnDegres(Long_Moyen) + 540.0) Mod 360.0 - 180.0))
     End Function
