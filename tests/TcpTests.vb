@@ -45,4 +45,26 @@ Public Class TcpTests
         Assert.False(Serveur.Demarre)
     End Sub
 
+    <Fact>
+    Public Sub ClientMakesTheAttemptsAskedThenDisconnects()
+        Dim Libre As New Sockets.TcpListener(IPAddress.Loopback, 0)
+        Libre.Start()
+        Dim Port As Integer = CType(Libre.LocalEndpoint, IPEndPoint).Port
+        Libre.Stop()
+        Dim Lignes As New StringWriter
+        Dim Ecouteur As New TextWriterTraceListener(Lignes)
+        Dim Client As New Connexion.TcpClient
+        Dim Changements As Integer = 0
+        AddHandler Client.ConnexionChange, Sub(s, e) Interlocked.Increment(Changements)
+        Trace.Listeners.Add(Ecouteur)
+        Try
+            Client.OuvrirConnexion("127.0.0.1", Port, 1)
+            Assert.True(Attendre(Function() Changements = 2))
+            Assert.Equal(Connexion.TcpClient.EnumConnexion.Deconnecte, Client.Connexion)
+            Assert.Equal(1, Text.RegularExpressions.Regex.Matches(Lignes.ToString(), "Connexion serveur : 127\.0\.0\.1:" & Port & "\.\.\. \(").Count)
+        Finally
+            Trace.Listeners.Remove(Ecouteur)
+        End Try
+    End Sub
+
 End Class

@@ -273,7 +273,7 @@ Namespace Connexion
                         End If
                     End If
                 End Try
-            Loop While Not Connecte AndAlso Not _FermetureEnCours AndAlso (_NombreEssaisMax <= 0 OrElse _NombreEssais <= _NombreEssaisMax)
+            Loop While Not Connecte AndAlso Not _FermetureEnCours AndAlso (_NombreEssaisMax <= 0 OrElse _NombreEssais < _NombreEssaisMax)
 
             ' Réinitialise l'évènement synchronisation des connexions
             _SignalConnexion.Set()
