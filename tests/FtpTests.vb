@@ -59,6 +59,7 @@ Public Class FtpTests
         Dim Test = Resultat(Client, Sub() Client.TesterConnexion("/depot/"))
         Assert.True(Test.Item1 > 0)
         Assert.Equal("", Test.Item2)
+        Assert.False(Client.ConnexionEnCours)
 
         Dim Local As String = DossierTemporaire()
         Dim Sources As String() = {Path.Combine(Local, "un.bin"), Path.Combine(Local, "deux.txt")}

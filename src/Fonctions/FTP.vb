@@ -442,6 +442,7 @@ Public Class FTP
       CodeRetour = -1
       ReponseServeur = ex.Message
     End Try
+    _ConnexionEnCours = False
     RaiseEvent ResultatCommande(CodeRetour, ReponseServeur)
   End Sub
 
