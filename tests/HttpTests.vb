@@ -12,6 +12,8 @@ Public Class HttpTests
     Private ReadOnly _Url As String
     Private ReadOnly _Recues As New Concurrent.ConcurrentQueue(Of Tuple(Of String, NameValueCollection, Byte()))
     Private ReadOnly _Contenu As Byte() = Enumerable.Range(0, 5000).Select(Function(i) CByte(i Mod 241)).ToArray()
+    ' Two-byte characters after one single byte: most reads end inside a character.
+    Private ReadOnly _Texte As String = "a" & String.Concat(Enumerable.Repeat("éèà", 2000))
 
     Public Sub New()
         Dim Libre As New Sockets.TcpListener(IPAddress.Loopback, 0)
@@ -40,6 +42,9 @@ Public Class HttpTests
                     Case "/fichier"
                         Contexte.Response.ContentLength64 = _Contenu.Length
                         Contexte.Response.OutputStream.Write(_Contenu, 0, _Contenu.Length)
+                    Case "/texte"
+                        Dim Reponse As Byte() = Text.Encoding.UTF8.GetBytes(_Texte)
+                        Contexte.Response.OutputStream.Write(Reponse, 0, Reponse.Length)
                     Case "/echo"
                         Contexte.Response.StatusCode = 201
                         Dim Reponse As Byte() = Text.Encoding.UTF8.GetBytes("reçu " & Corps.Length)
@@ -80,6 +85,9 @@ Public Class HttpTests
         Assert.Equal("", Resultat.Reponse)
         Assert.Equal(_Contenu, File.ReadAllBytes(Fichier))
         Assert.False(Client.TransfertEnCours)
+
+        Client.Requete("GET", _Url & "texte")
+        Assert.Equal(_Texte, Resultat.Reponse)
 
         Dim Donnees As Byte() = Enumerable.Range(0, 2500).Select(Function(i) CByte(i Mod 7)).ToArray()
         Client.Requete("POST", _Url & "echo", Donnees)

@@ -352,10 +352,12 @@ Public Class HTTP
     Dim FichierReponse As FileStream = Nothing ' Fichier en écriture de la réponse obtenue du serveur.
     Dim FichierDonnees As FileStream = Nothing
     Dim Texte As StringBuilder = Nothing
+    Dim Decodeur As Decoder = Encoding.UTF8.GetDecoder() ' Garde un caractère coupé entre deux blocs.
 
     Dim Resultat As New ResultatEventArgs(_Url, _Methode) ' Résultat retourné par la méthode du transfert.
 
     Dim Buffer(_TailleBuffer - 1) As Byte
+    Dim Caracteres(Encoding.UTF8.GetMaxCharCount(_TailleBuffer) - 1) As Char
     Dim Position As Integer
     Dim Lu As Integer
     Dim Ecrire As Integer
@@ -471,8 +473,9 @@ Public Class HTTP
                 If Texte Is Nothing Then
                   Texte = New StringBuilder(Lu)
                 End If
-                ' Each chunk is decoded as UTF-8 on its own and appended to the text.
-                Texte.Append(Encoding.UTF8.GetString(Buffer, 0, Lu))
+                ' Each chunk is decoded as UTF-8 and appended to the text; a character split
+                ' between two chunks is completed by the next one.
+                Texte.Append(Caracteres, 0, Decodeur.GetChars(Buffer, 0, Lu, Caracteres, 0))
               Else
                 ' Sauvegarde le buffer dans un fichier.
                 FichierReponse.Write(Buffer, 0, Lu)
@@ -497,6 +500,7 @@ Public Class HTTP
 
             ' Si le buffer n'est pas téléchargée dans un fichier, retourne la réponse.
             If (_AnnulerTransfert = False) AndAlso (Texte IsNot Nothing) Then
+              Texte.Append(Caracteres, 0, Decodeur.GetChars(Buffer, 0, 0, Caracteres, 0, True))
               Resultat.Reponse = Texte.ToString()
             End If
           End If
