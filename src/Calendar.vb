@@ -532,22 +532,20 @@ Public Class Calendar
             Exit Sub
         End If
 
-        ' A series that began before the view starts its first generated occurrence on the view's
-        ' first day, at the series' time of day. Example: view from Monday 00:00 and a series from
-        ' an earlier Wednesday 14:00-15:00 give a first occurrence on Monday 14:00-15:00.
-        If Me._Reservations(index).DateDebut < Me._DateDebut Then
-            MaDateDebut = Me._DateDebut.Add(Me._Reservations(index).DateDebut.TimeOfDay)
-        Else
-            MaDateDebut = Me._Reservations(index).DateDebut
-        End If
+        ' Occurrences are stepped from the series' own start by its period, so weekly, monthly
+        ' and yearly series keep their day and date. Only those that end after the view's start
+        ' are kept.
+        MaDateDebut = Me._Reservations(index).DateDebut
         ' Each occurrence keeps the original duration, DateFin minus DateDebut.
         MaDateFin = MaDateDebut.Add(Me._Reservations(index).DateFin.Subtract(Me._Reservations(index).DateDebut))
         MonIndex = 0
         ' Generation stops once a start reaches _DateFin, so only occurrences up to the end of the
         ' view are kept.
         Do While MaDateDebut < Me._DateFin
-            Me._Reservations(index).DateDebutCalcule.Add(MaDateDebut)
-            Me._Reservations(index).DateFinCalcule.Add(MaDateFin)
+            If MaDateFin > Me._DateDebut Then
+                Me._Reservations(index).DateDebutCalcule.Add(MaDateDebut)
+                Me._Reservations(index).DateFinCalcule.Add(MaDateFin)
+            End If
 
             MonIndex += 1
 
@@ -583,11 +581,10 @@ Public Class Calendar
                             MaDateFin = MaDateFin.AddMonths(Me._Reservations(index).Repeter)
                     End Select
 
-                    ' MonIndex counts from the first generated occurrence, not from the start of
-                    ' the series. The first occurrence is always added before any limit is
-                    ' checked.
+                    ' MonIndex counts from the start of the series, shown or not. The first
+                    ' occurrence is always counted before any limit is checked.
                     If Me._Reservations(index).Repetition = CalendarItem.EnumRepetition.NombreFois Then
-                        ' With RepetitionNombreFois = 3, three occurrences are added and then
+                        ' With RepetitionNombreFois = 3, three occurrences are counted and then
                         ' generation stops. A value of 0 or less never matches.
                         If MonIndex = Me._Reservations(index).RepetitionNombreFois Then Exit Sub
                     ElseIf Me._Reservations(index).Repetition = CalendarItem.EnumRepetition.DateFin Then
