@@ -265,6 +265,10 @@ Public Class Calendar
         Dim MonIndexRow As Integer
         Dim MaDate As Date
 
+        ' Month rows are sized to fill the grid, so that view needs no scroll bar; one that comes
+        ' and goes would change the height and the layout again at each paint.
+        Me.dgvCalendrier.ScrollBars = If(Me._Affichage = EnumAffichage.Mois, ScrollBars.None, ScrollBars.Both)
+
         Select Case Me._Affichage
             Case EnumAffichage.Jour
                 Me.lblTitre.Visible = False

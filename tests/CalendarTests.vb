@@ -58,6 +58,43 @@ Public Class CalendarTests
         End Sub)
     End Sub
 
+    <Fact>
+    Public Sub SeriesKeepTheirDayAndMonthViewOpensAfterDayView()
+        FilUI.SurFormulaire(Sub(Fenetre)
+            Dim Culture As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+            Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("fr-FR")
+            Try
+                Dim Agenda As New Calendar With {.Size = New Size(860, 660), .Affichage = Calendar.EnumAffichage.Semaine}
+                Afficher(Fenetre, Agenda)
+                Agenda.DateAffichee = New Date(2025, 3, 12)
+                Assert.Equal(New Date(2025, 3, 10), Agenda.DateDebut)
+                Agenda.AjouterReservation(New Calendar.CalendarItem(New Date(2025, 3, 1, 8, 0, 0), New Date(2025, 3, 1, 9, 0, 0), "Café", Color.Brown) With {.Periodicite = Calendar.CalendarItem.EnumPeriodicite.TousLesJours})
+                Dim Hebdomadaire As New Calendar.CalendarItem(New Date(2025, 3, 5, 10, 0, 0), New Date(2025, 3, 5, 11, 0, 0), "Cours", Color.Green) With {.Periodicite = Calendar.CalendarItem.EnumPeriodicite.ToutesLesSemaines}
+                Dim Mensuel As New Calendar.CalendarItem(New Date(2025, 1, 15, 10, 0, 0), New Date(2025, 1, 15, 11, 0, 0), "Loyer", Color.Red) With {.Periodicite = Calendar.CalendarItem.EnumPeriodicite.TousLesMois}
+                ' Three occurrences counted from the series' start on 8 March: only the 10th is shown.
+                Dim Limitee As New Calendar.CalendarItem(New Date(2025, 3, 8, 12, 0, 0), New Date(2025, 3, 8, 13, 0, 0), "Stage", Color.Blue) With {
+                    .Periodicite = Calendar.CalendarItem.EnumPeriodicite.Personnaliser,
+                    .Repetition = Calendar.CalendarItem.EnumRepetition.NombreFois, .RepetitionNombreFois = 3}
+                Agenda.AjouterReservation(Hebdomadaire)
+                Agenda.AjouterReservation(Mensuel)
+                Agenda.AjouterReservation(Limitee)
+                Assert.Equal({New Date(2025, 3, 12, 10, 0, 0)}, Hebdomadaire.DateDebutCalcule)
+                Assert.Equal({New Date(2025, 3, 12, 11, 0, 0)}, Hebdomadaire.DateFinCalcule)
+                Assert.Equal({New Date(2025, 3, 10, 12, 0, 0)}, Limitee.DateDebutCalcule)
+
+                Agenda.Affichage = Calendar.EnumAffichage.Jour
+                Application.DoEvents()
+                Agenda.Affichage = Calendar.EnumAffichage.Mois
+                Application.DoEvents()
+                Assert.Equal(New Date(2025, 2, 24), Agenda.DateDebut)
+                Assert.Equal({New Date(2025, 3, 15, 10, 0, 0)}, Mensuel.DateDebutCalcule)
+                Assert.Equal({New Date(2025, 3, 5, 10, 0, 0), New Date(2025, 3, 12, 10, 0, 0), New Date(2025, 3, 19, 10, 0, 0), New Date(2025, 3, 26, 10, 0, 0), New Date(2025, 4, 2, 10, 0, 0)}, Hebdomadaire.DateDebutCalcule)
+            Finally
+                Threading.Thread.CurrentThread.CurrentCulture = Culture
+            End Try
+        End Sub)
+    End Sub
+
     Private Shared Sub Cliquer(Grille As DataGridView, Cellule As Rectangle)
         Dim Centre As New Point(Cellule.X + Cellule.Width \ 2, Cellule.Y + Cellule.Height \ 2)
         Grille.CurrentCell = Grille(Grille.HitTest(Centre.X, Centre.Y).ColumnIndex, Grille.HitTest(Centre.X, Centre.Y).RowIndex)
