@@ -140,7 +140,7 @@ Namespace Controles
         ''' </summary>
         ''' <remarks></remarks>
         Private Sub CalculerValeur()
-            Dim ValeurInitiale As Byte() = New Byte(3) {}
+            Dim ValeurInitiale As Byte() = CType(Me._Valeur.Clone(), Byte())
 
             ' Vérification des bornes min et max
             If Me._Nombre < 0 Then
@@ -159,7 +159,7 @@ Namespace Controles
             Me.SelectionnerChamps()
 
             ' Si la valeur à changée
-            If (Not Object.Equals(Me._Valeur, ValeurInitiale)) Then
+            If (Not Me._Valeur.SequenceEqual(ValeurInitiale)) Then
                 RaiseEvent ValueChanged(Me, New EventArgs)
             End If
 
