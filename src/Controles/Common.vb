@@ -266,7 +266,7 @@ Namespace Controles
                 Me.CalculerValeur()
             End If
             API.HideCaret(Me.Controls(1).Handle)
-            MyBase.OnMouseWheel(e)
+            ' UpDownBase is not called: it would step the field again through UpButton/DownButton.
         End Sub
 
         Private Sub MouseMoveControl2(ByVal sender As Object, ByVal e As MouseEventArgs)

@@ -309,7 +309,7 @@ Namespace Controles
 			End If
 
 			HideCaret(Controls(1).Handle)
-			MyBase.OnMouseWheel(e)
+			' UpDownBase is not called: it would step the field again through UpButton/DownButton.
 		End Sub
 		Private Sub MouseMoveControl2(sender As Object, e As MouseEventArgs)
 			If MouseButtons <> MouseButtons.None Then
