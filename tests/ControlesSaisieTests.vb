@@ -39,11 +39,18 @@ Public Class ControlesSaisieTests
         Assert.Equal("192.168.1.26", Adresse.Value.ToString)
         Taper(Adresse, Keys.Left, Keys.Down)
         Assert.Equal("192.168.0.26", Adresse.Value.ToString)
-        ' The control steps once and its base UpDownBase once more per notch.
+        ' One notch is one step, and the next click selects the field clicked.
         Molette(Adresse, 120)
-        Assert.InRange(Adresse.Value.GetAddressBytes()(2), 1, 2)
+        Assert.Equal("192.168.1.26", Adresse.Value.ToString)
+        Appeler(Adresse, "OnMouseDown", New MouseEventArgs(MouseButtons.Left, 1, 2, 5, 0))
+        Taper(Adresse, Keys.Up)
+        Assert.Equal("193.168.1.26", Adresse.Value.ToString)
         Adresse.Value = IPAddress.Parse("10.0.0.1")
         Assert.Equal("010 . 000 . 000 . 001", Adresse.Text)
+        ' Typing 0 over a field that holds 0 changes nothing.
+        Changements = 0
+        Taper(Adresse, Keys.Right, "0")
+        Assert.Equal(0, Changements)
                        End Sub)
     End Sub
 
@@ -64,9 +71,17 @@ Public Class ControlesSaisieTests
         Taper(Horodatage, Keys.Right, "45")
         Assert.Equal(New Date(2024, 2, 29, 9, 45, 0), Horodatage.Value)
         Molette(Horodatage, -120)
-        Assert.InRange(Horodatage.Value.Minute, 43, 44)
+        Assert.Equal(44, Horodatage.Value.Minute)
         Taper(Horodatage, Keys.Left, Keys.Left, "2023")
         Assert.Equal(New Date(2023, 2, 28), Horodatage.Value.Date)
+
+        ' The default format shows the hour on 24 hours, as a field.
+        Dim ParDefaut As New Controles.DateTimeControl With {.Width = 300}
+        Afficher(Fenetre, ParDefaut)
+        ParDefaut.Value = New Date(2025, 3, 12, 15, 45, 30, 250)
+        Assert.Equal("12 / 03 / 2025    15 : 45 : 30 . 250", ParDefaut.Text)
+        Taper(ParDefaut, Keys.Right, Keys.Right, Keys.Right, Keys.Up)
+        Assert.Equal(New Date(2025, 3, 12, 16, 45, 30, 250), ParDefaut.Value)
                        End Sub)
     End Sub
 

@@ -129,7 +129,7 @@ Namespace Controles
 			_ResetNombreSaisie = False
 			_ClicBouton = False
 			' Set last, because the setter builds the fields from _Valeur.
-			Format = "dd / MM / yyyy    hh : mm : ss . fff"
+			Format = "dd / MM / yyyy    HH : mm : ss . fff"
 		End Sub
 
 		Private Sub InitialiserFormatChamps()
