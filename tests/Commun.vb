@@ -20,6 +20,14 @@ Friend Module Commun
         Return Dossier
     End Function
 
+    ''' <summary>A TCP port that nothing listens on, on 127.0.0.1.</summary>
+    Friend Function PortLibre() As Integer
+        Dim Libre As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        Libre.Start()
+        PortLibre = CType(Libre.LocalEndpoint, Net.IPEndPoint).Port
+        Libre.Stop()
+    End Function
+
     Friend Function Attendre(Condition As Func(Of Boolean), Optional Secondes As Integer = 10) As Boolean
         Dim Limite As Date = Date.Now.AddSeconds(Secondes)
         While Not Condition() AndAlso Date.Now < Limite

@@ -13,10 +13,7 @@ Public Class FtpTests
     Private ReadOnly _Port As Integer
 
     Public Sub New()
-        Dim Libre As New Sockets.TcpListener(IPAddress.Loopback, 0)
-        Libre.Start()
-        _Port = CType(Libre.LocalEndpoint, IPEndPoint).Port
-        Libre.Stop()
+        _Port = PortLibre()
         Directory.CreateDirectory(Path.Combine(_Racine, "depot"))
         _Serveur = Process.Start(New ProcessStartInfo("/usr/bin/python3", "-m pyftpdlib -i 127.0.0.1 -p " & _Port & " -d " & _Racine & " -w -u syvivex -P secret") With {.UseShellExecute = False, .RedirectStandardError = True})
         Assert.True(Attendre(Function()

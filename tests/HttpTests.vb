@@ -16,10 +16,7 @@ Public Class HttpTests
     Private ReadOnly _Texte As String = "a" & String.Concat(Enumerable.Repeat("éèà", 2000))
 
     Public Sub New()
-        Dim Libre As New Sockets.TcpListener(IPAddress.Loopback, 0)
-        Libre.Start()
-        _Url = "http://127.0.0.1:" & CType(Libre.LocalEndpoint, IPEndPoint).Port & "/"
-        Libre.Stop()
+        _Url = "http://127.0.0.1:" & PortLibre() & "/"
         _Serveur.Prefixes.Add(_Url)
         _Serveur.Start()
         Dim Fil As New Thread(AddressOf Servir) With {.IsBackground = True}

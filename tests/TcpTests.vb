@@ -47,10 +47,7 @@ Public Class TcpTests
 
     <Fact>
     Public Sub ClientMakesTheAttemptsAskedThenDisconnects()
-        Dim Libre As New Sockets.TcpListener(IPAddress.Loopback, 0)
-        Libre.Start()
-        Dim Port As Integer = CType(Libre.LocalEndpoint, IPEndPoint).Port
-        Libre.Stop()
+        Dim Port As Integer = PortLibre()
         Dim Lignes As New StringWriter
         Dim Ecouteur As New TextWriterTraceListener(Lignes)
         Dim Client As New Connexion.TcpClient
