@@ -150,7 +150,7 @@ Public Class Calendar
             ' The grid is only rebuilt when the new date falls outside what is shown. In day view
             ' _DateDebut is the previous date, so any other day rebuilds.
             If Me._Affichage = EnumAffichage.Mois AndAlso
-                 AncienneDateAffichee.Month <> Me._DateAffichee.Month Then
+                 (AncienneDateAffichee.Month <> Me._DateAffichee.Month OrElse AncienneDateAffichee.Year <> Me._DateAffichee.Year) Then
                 Me.CreerCalendrier()
             ElseIf Me._Affichage <> EnumAffichage.Mois AndAlso
                  (Me._DateAffichee < Me._DateDebut OrElse Me._DateAffichee >= Me._DateFin) Then
@@ -478,6 +478,10 @@ Public Class Calendar
                         Next
                     End If
 
+                    ' Earlier colliders that do not meet each other share a slot, so the slot is
+                    ' kept within the count. Example: B 9:00-9:30 and C 10:00-10:30 listed before
+                    ' A 9:00-11:00 give A the slot 1 of 2.
+                    If MonIndexAffichage > MonNombreItems - 1 Then MonIndexAffichage = MonNombreItems - 1
                     Me._DatesCollisions.Add(New CalendarDateCollision(MonNombreItems, MonIndexAffichage))
                 End If
             Next
@@ -571,8 +575,8 @@ Public Class Calendar
                 ' Repetition limits are only checked for Personnaliser. The other periodicities
                 ' repeat until the end of the view.
                 Case CalendarItem.EnumPeriodicite.Personnaliser
-                    ' Dates only advance for these three cases with Repeter above zero. Otherwise
-                    ' MaDateDebut stays put and the loop can only end through a Repetition limit.
+                    ' Dates only advance for these four cases with Repeter above zero. A series
+                    ' that does not move forward ends after its first occurrence.
                     Select Case Me._Reservations(index).RepeterPeriodicite
                         Case CalendarItem.EnumPeriodicite.TousLesJours
                             MaDateDebut = MaDateDebut.AddDays(Me._Reservations(index).Repeter)
@@ -583,7 +587,11 @@ Public Class Calendar
                         Case CalendarItem.EnumPeriodicite.TousLesMois
                             MaDateDebut = MaDateDebut.AddMonths(Me._Reservations(index).Repeter)
                             MaDateFin = MaDateFin.AddMonths(Me._Reservations(index).Repeter)
+                        Case CalendarItem.EnumPeriodicite.TousLesAns
+                            MaDateDebut = MaDateDebut.AddYears(Me._Reservations(index).Repeter)
+                            MaDateFin = MaDateFin.AddYears(Me._Reservations(index).Repeter)
                     End Select
+                    If MaDateDebut <= Me._Reservations(index).DateDebut Then Exit Do
 
                     ' MonIndex counts from the start of the series, shown or not. The first
                     ' occurrence is always counted before any limit is checked.
@@ -857,6 +865,7 @@ Public Class Calendar
                 MonRectangleItem = New Rectangle(MonRectangleCellule.Right - 1 - CInt(MaTailleMois.Width) - 4, MonRectangleCellule.Y, CInt(MaTailleMois.Width) + 4, CInt(MaTailleMois.Height) + 4)
 
                 ' Dessiner l'entête
+                If MonPinceau IsNot Nothing Then MonPinceau.Dispose()
                 MonPinceau = New Pen(Me.dgvCalendrier.GridColor)
                 e.Graphics.DrawLine(MonPinceau, MonRectangleItem.Left, MonRectangleItem.Top, MonRectangleItem.Left, MonRectangleItem.Bottom)
                 e.Graphics.DrawLine(MonPinceau, MonRectangleItem.Left, MonRectangleItem.Bottom, MonRectangleItem.Right, MonRectangleItem.Bottom)
@@ -910,6 +919,7 @@ Public Class Calendar
             MonRectangleShadow = RectangleItem
             MonRectangleShadow.Offset(4, 4)
             g.FillRectangle(mypinceau2, MonRectangleShadow)
+            mypinceau2.Dispose()
             mypinceau = Pens.Gray
         Else
             mypinceau = Pens.DarkGray
@@ -924,6 +934,7 @@ Public Class Calendar
             If Me._Reservations(IndexItem).Couleur.R - 32 > 0 Then ColorR = Me._Reservations(IndexItem).Couleur.R - 32 Else ColorR = 0
             If Me._Reservations(IndexItem).Couleur.G - 32 > 0 Then ColorG = Me._Reservations(IndexItem).Couleur.G - 32 Else ColorG = 0
             If Me._Reservations(IndexItem).Couleur.B - 32 > 0 Then ColorB = Me._Reservations(IndexItem).Couleur.B - 32 Else ColorB = 0
+            mypinceau2.Dispose()
             mypinceau2 = New SolidBrush(Color.FromArgb(ColorR, ColorG, ColorB))
 
             g.FillRectangle(mypinceau2, RectangleItemReel)
@@ -1059,7 +1070,9 @@ Public Class Calendar
     Private Sub dgvCalendrier_CellMouseDoubleClick(sender As Object, e As DataGridViewCellMouseEventArgs) Handles dgvCalendrier.CellMouseDoubleClick
         ' Redirige le DoubleClick de la DataGrid sur le Control
         If e.RowIndex <> -1 AndAlso e.ColumnIndex <> -1 Then
-            Dim MonPoint As Point = Me.PointToClient(Me.dgvCalendrier.PointToScreen(e.Location))
+            ' e.Location is relative to the cell, so the cell's place in the grid is added.
+            Dim MaCellule As Rectangle = Me.dgvCalendrier.GetCellDisplayRectangle(e.ColumnIndex, e.RowIndex, False)
+            Dim MonPoint As Point = Me.PointToClient(Me.dgvCalendrier.PointToScreen(New Point(MaCellule.X + e.X, MaCellule.Y + e.Y)))
             MyBase.OnMouseDoubleClick(New MouseEventArgs(e.Button, e.Clicks, MonPoint.X, MonPoint.Y, e.Delta))
         End If
     End Sub

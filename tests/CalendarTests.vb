@@ -81,6 +81,14 @@ Public Class CalendarTests
                 Assert.Equal({New Date(2025, 3, 12, 10, 0, 0)}, Hebdomadaire.DateDebutCalcule)
                 Assert.Equal({New Date(2025, 3, 12, 11, 0, 0)}, Hebdomadaire.DateFinCalcule)
                 Assert.Equal({New Date(2025, 3, 10, 12, 0, 0)}, Limitee.DateDebutCalcule)
+                ' Two short items that do not meet, then a long one over both: the long one takes
+                ' the second of two slots.
+                Agenda.AjouterReservation(New Date(2025, 3, 14, 9, 0, 0), New Date(2025, 3, 14, 9, 30, 0), "B", Color.Gray)
+                Agenda.AjouterReservation(New Date(2025, 3, 14, 10, 0, 0), New Date(2025, 3, 14, 10, 30, 0), "C", Color.Gray)
+                Agenda.AjouterReservation(New Date(2025, 3, 14, 9, 0, 0), New Date(2025, 3, 14, 11, 0, 0), "A", Color.Gray)
+                Dim Collisions As Collections.IList = CType(GetType(Calendar).GetField("_DatesCollisions", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(Agenda), Collections.IList)
+                Dim Emplacement = Function(c As Object, Nom As String) CInt(c.GetType().GetField(Nom).GetValue(c))
+                Assert.Equal({1, 2}, {Emplacement(Collisions(Collisions.Count - 1), "IndexAffichage"), Emplacement(Collisions(Collisions.Count - 1), "NombreItems")})
 
                 Agenda.Affichage = Calendar.EnumAffichage.Jour
                 Application.DoEvents()
@@ -89,6 +97,19 @@ Public Class CalendarTests
                 Assert.Equal(New Date(2025, 2, 24), Agenda.DateDebut)
                 Assert.Equal({New Date(2025, 3, 15, 10, 0, 0)}, Mensuel.DateDebutCalcule)
                 Assert.Equal({New Date(2025, 3, 5, 10, 0, 0), New Date(2025, 3, 12, 10, 0, 0), New Date(2025, 3, 19, 10, 0, 0), New Date(2025, 3, 26, 10, 0, 0), New Date(2025, 4, 2, 10, 0, 0)}, Hebdomadaire.DateDebutCalcule)
+
+                ' The same month of another year is shown; a custom yearly series with no limit
+                ' comes back each year, and one that never moves forward shows once.
+                Agenda.DateAffichee = New Date(2026, 3, 12)
+                Assert.Equal(New Date(2026, 2, 23), Agenda.DateDebut)
+                Dim Annuel As New Calendar.CalendarItem(New Date(2025, 3, 15, 9, 0, 0), New Date(2025, 3, 15, 10, 0, 0), "Bilan", Color.Gray) With {
+                    .Periodicite = Calendar.CalendarItem.EnumPeriodicite.Personnaliser, .RepeterPeriodicite = Calendar.CalendarItem.EnumPeriodicite.TousLesAns}
+                Dim Immobile As New Calendar.CalendarItem(New Date(2026, 3, 2, 9, 0, 0), New Date(2026, 3, 2, 10, 0, 0), "Fixe", Color.Gray) With {
+                    .Periodicite = Calendar.CalendarItem.EnumPeriodicite.Personnaliser, .Repeter = 0}
+                Agenda.AjouterReservation(Annuel)
+                Agenda.AjouterReservation(Immobile)
+                Assert.Equal({New Date(2026, 3, 15, 9, 0, 0)}, Annuel.DateDebutCalcule)
+                Assert.Equal({New Date(2026, 3, 2, 9, 0, 0)}, Immobile.DateDebutCalcule)
             Finally
                 Threading.Thread.CurrentThread.CurrentCulture = Culture
             End Try
