@@ -74,6 +74,15 @@ Public Class ControlesSaisieTests
         Assert.Equal(44, Horodatage.Value.Minute)
         Taper(Horodatage, Keys.Left, Keys.Left, "2023")
         Assert.Equal(New Date(2023, 2, 28), Horodatage.Value.Date)
+        ' 0 then 5 in a day field gives the 5th; with the month first, 31 January moved to
+        ' February stays in February.
+        Horodatage.Value = New Date(2024, 1, 31, 10, 30, 0)
+        Taper(Horodatage, Keys.Left, Keys.Left, "05")
+        Assert.Equal(New Date(2024, 1, 5), Horodatage.Value.Date)
+        Horodatage.Format = "MM/dd/yyyy"
+        Horodatage.Value = New Date(2024, 1, 31)
+        Taper(Horodatage, Keys.Up)
+        Assert.Equal(New Date(2024, 2, 29), Horodatage.Value)
 
         ' The default format shows the hour on 24 hours, as a field.
         Dim ParDefaut As New Controles.DateTimeControl With {.Width = 300}

@@ -97,7 +97,7 @@ Public Class SerialTests
                 Ouvrir = Sub(Mode) Bpr.OuvrirConnexion(_A, CType(Mode, Controles.BoutonPoussoirRS232.EnumMode))
             End If
             ' Modes DTR_DSR, RTS_CTS and DTR_RTS_CTS: the lines each one drives.
-            For Each Attendu In {New With {.Mode = 0, .Dtr = True, .Rts = False}, New With {.Mode = 1, .Dtr = False, .Rts = True}, New With {.Mode = 2, .Dtr = True, .Rts = False}}
+            For Each Attendu In {New With {.Mode = 0, .Dtr = True, .Rts = False}, New With {.Mode = 1, .Dtr = False, .Rts = True}, New With {.Mode = 2, .Dtr = True, .Rts = True}}
                 Ouvrir(Attendu.Mode)
                 Assert.True(Bouton.IsOpen)
                 Assert.Equal(Attendu.Dtr, Bouton.DtrEnable)

@@ -71,7 +71,7 @@ Public Class BoutonPoussoirRS232
                     _Bouton = False
                 Case EnumMode.DTR_RTS_CTS
                     DtrEnable = True
-                    RtsEnable = False
+                    RtsEnable = True
                     _Bouton = False
             End Select
             Open()

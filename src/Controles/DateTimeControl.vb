@@ -220,8 +220,9 @@ Namespace Controles
 				End If
 				If _FormatChamps(i).Format = "d"c Then
 					' The day is set before the month in "dd/MM". AddMonths then clamps it, so Jan
-					' 31 moved to February ends on Feb 28 or 29.
-					_Valeur = _Valeur.AddDays(_FormatChamps(i).Nombre - _Valeur.Day)
+					' 31 moved to February ends on Feb 28 or 29. In "MM/dd" the month comes first,
+					' so the day is clamped to the new month's length here.
+					_Valeur = _Valeur.AddDays(Math.Min(_FormatChamps(i).Nombre, Date.DaysInMonth(_Valeur.Year, _Valeur.Month)) - _Valeur.Day)
 				ElseIf _FormatChamps(i).Format = "M"c Then
 					_Valeur = _Valeur.AddMonths(_FormatChamps(i).Nombre - _Valeur.Month)
 				ElseIf _FormatChamps(i).Format = "y"c Then
@@ -407,12 +408,13 @@ Namespace Controles
 					With _FormatChamps(_Index)
 						' Keeps the last Taille-1 digits and appends the new one. For a month, 1
 						' then 2 gives 12, and a following 3 gives 23, which is above 12 and so
-						' becomes 3. A lone 0 in d, M or y wraps to NombreMax.
+						' becomes 3. A lone 0 in d, M or y wraps to NombreMax, and the next digit
+						' starts the field again, so 0 then 5 gives 5.
 						.Nombre = (.Nombre Mod CInt(10 ^ (.Taille - 1))) * 10 + c
 						If _ResetNombreSaisie OrElse .Nombre > .NombreMax Then .Nombre = c
 					End With
 
-					_ResetNombreSaisie = False
+					_ResetNombreSaisie = (_FormatChamps(_Index).Nombre = 0)
 					CalculerValeur()
 				End If
 
