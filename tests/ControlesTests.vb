@@ -3,11 +3,11 @@ Imports System.Drawing.Drawing2D
 Public Class ControlesTests
 
     ''' <summary>Paints the control through one of its paint methods into a bitmap.</summary>
-    Private Shared Function Peindre(Controle As Control, Methode As String) As Bitmap
+    Private Shared Function Peindre(Controle As Control, Methode As String, Optional Zone As Rectangle = Nothing) As Bitmap
         Dim Image As New Bitmap(Controle.Width, Controle.Height)
         Using g As Graphics = Graphics.FromImage(Image)
             g.Clear(Color.White)
-            Appeler(Controle, Methode, New PaintEventArgs(g, New Rectangle(0, 0, Controle.Width, Controle.Height)))
+            Appeler(Controle, Methode, New PaintEventArgs(g, If(Zone.IsEmpty, New Rectangle(0, 0, Controle.Width, Controle.Height), Zone)))
         End Using
         Return Image
     End Function
@@ -49,6 +49,17 @@ Public Class ControlesTests
             Application.DoEvents()
             Assert.False(Choix.TexteInformationAffiche)
             Assert.Equal("", Choix.Text)
+            ' An item chosen by code while the hint shows replaces it, and focus keeps it.
+            Bouton.Focus()
+            Application.DoEvents()
+            Assert.True(Choix.TexteInformationAffiche)
+            Choix.Items.Add("a")
+            Choix.SelectedIndex = 0
+            Assert.False(Choix.TexteInformationAffiche)
+            Assert.Equal(SystemColors.WindowText, Choix.ForeColor)
+            Choix.Focus()
+            Application.DoEvents()
+            Assert.Equal("a", Choix.Text)
 
             Choix.ChargerItems({"a", "b", "c"}, "b")
             Assert.Equal("b", Choix.SelectedItem)
@@ -105,6 +116,16 @@ Public Class ControlesTests
             Assert.False(Etiquette.AutoSize)
             Dim Degrade As Bitmap = Peindre(Etiquette, "OnPaint")
             Assert.True(Degrade.GetPixel(50, 1).R > 200 AndAlso Degrade.GetPixel(50, 38).B > 200)
+            ' Repainting the lower half draws it as the whole paint did.
+            Etiquette.Text = "Texte"
+            Etiquette.TextAlign = ContentAlignment.MiddleCenter
+            Degrade = Peindre(Etiquette, "OnPaint")
+            Dim Moitie As Bitmap = Peindre(Etiquette, "OnPaint", New Rectangle(0, 20, 100, 20))
+            For y = 20 To 39
+                For x = 0 To 99
+                    Assert.Equal(Degrade.GetPixel(x, y), Moitie.GetPixel(x, y))
+                Next
+            Next
 
             Liste.Items.Add(New ImageItem(1, "élément", 0))
             Assert.Equal(Color.Red.ToArgb, DessinerElement(Liste, 0).GetPixel(8, 8).ToArgb)
@@ -136,6 +157,10 @@ Public Class ControlesTests
             Appeler(Arbre, "OnMouseDown", New MouseEventArgs(MouseButtons.Left, 2, 5, 5, 0))
             Un.Collapse()
             Assert.True(Un.IsExpanded)
+            ' Once the double click is released, other collapses go through.
+            Appeler(Arbre, "OnMouseUp", New MouseEventArgs(MouseButtons.Left, 2, 5, 5, 0))
+            Un.Collapse()
+            Assert.False(Un.IsExpanded)
 
             ' One top-level branch open at a time; a parent hands its selection to its first leaf.
             Arbre.DevelopperNoeudReduireAutresNoeuds = True

@@ -207,6 +207,7 @@ Public Class ColorComboBox : Inherits System.Windows.Forms.ComboBox
                     SF.LineAlignment = StringAlignment.Center
                     SF.Trimming = StringTrimming.EllipsisCharacter ' Ellipsis
                     SF.FormatFlags = StringFormatFlags.NoWrap Or StringFormatFlags.LineLimit
+                    B.Dispose()
                     B = New SolidBrush(e.ForeColor)
                     e.Graphics.DrawString(EItem.Valeur, e.Font, B, rect, SF)
                 End If

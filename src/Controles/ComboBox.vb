@@ -128,6 +128,10 @@ Public Class ComboBox : Inherits System.Windows.Forms.ComboBox
                 ' On focus, any typed text is selected, so typing replaces it.
                 SelectAll()
             End If
+        ElseIf _TexteInformationAffiche Then
+            _TexteInformationAffiche = False
+            Text = ""
+            ForeColor = _CouleurTexte
         End If
         _AutoriserOnTextChanged = True
     End Sub
@@ -143,9 +147,14 @@ Public Class ComboBox : Inherits System.Windows.Forms.ComboBox
     End Sub
 
     ''' <summary>
-    ''' While _AutoriserOnTextChanged is False, the TextChanged event is not raised at all.
+    ''' While _AutoriserOnTextChanged is False, the TextChanged event is not raised at all. Any
+    ''' other change, such as a selection made by code, replaces the hint with real text.
     ''' </summary>
     Protected Overrides Sub OnTextChanged(e As EventArgs)
+        If _AutoriserOnTextChanged AndAlso _TexteInformationAffiche Then
+            _TexteInformationAffiche = False
+            ForeColor = _CouleurTexte
+        End If
         If _AutoriserOnTextChanged Then MyBase.OnTextChanged(e)
     End Sub
 

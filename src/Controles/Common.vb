@@ -646,20 +646,21 @@ Namespace Controles
 
                 ' Dégradé (arrière-plan).
                 If Me._AppliquerDegrade Then
-                    ' The gradient covers only the area being repainted.
-                    CinceauDegrade = New LinearGradientBrush(e.ClipRectangle, Me._Couleur1, Me._Couleur2, Me._Degrade)
-                    e.Graphics.FillRectangle(CinceauDegrade, e.ClipRectangle)
+                    ' The gradient and the layout below always span the whole control, even when
+                    ' only part of it is repainted.
+                    CinceauDegrade = New LinearGradientBrush(Me.ClientRectangle, Me._Couleur1, Me._Couleur2, Me._Degrade)
+                    e.Graphics.FillRectangle(CinceauDegrade, Me.ClientRectangle)
                 End If
 
                 ' Définir les zones d'affichage d'image et du texte
                 If (Me.Image Is Nothing) Then
                     RectangleImage = Rectangle.Empty
-                    RectangleTexte = e.ClipRectangle
+                    RectangleTexte = Me.ClientRectangle
                 Else
                     RectangleImage = New Rectangle(New Point(0, 0), New Size(Me.Image.Width, Me.Image.Height))
                     ' The text starts right after the image and gets the rest of the width. A
                     ' 200-pixel area with a 16-pixel image leaves 184 for the text.
-                    RectangleTexte = New Rectangle(New Point(Me.Image.Width, 0), New Size(e.ClipRectangle.Width - Me.Image.Width, e.ClipRectangle.Height))
+                    RectangleTexte = New Rectangle(New Point(Me.Image.Width, 0), New Size(Me.ClientRectangle.Width - Me.Image.Width, Me.ClientRectangle.Height))
                 End If
 
                 ' Calculer la taille du texte après le troncage de la fin du texte
@@ -695,7 +696,7 @@ Namespace Controles
                             ' Image and text move together as one block. With a width of 200, an
                             ' image of 16 and text of 80, the block shifts by 52, or by 104 for
                             ' right alignment. There is no shift when they do not fit.
-                            Decalage = (e.ClipRectangle.Width - RectangleImage.Width - RectangleTexte.Width) \ 2
+                            Decalage = (Me.ClientRectangle.Width - RectangleImage.Width - RectangleTexte.Width) \ 2
                             If (Decalage > 0) Then
                                 RectangleImage.X += Decalage
                                 RectangleTexte.X += Decalage
@@ -707,7 +708,7 @@ Namespace Controles
                                 Format.LineAlignment = StringAlignment.Near
                             End If
                         ElseIf (TextAlign = ContentAlignment.TopRight) Then
-                            Decalage = e.ClipRectangle.Width - RectangleImage.Width - RectangleTexte.Width
+                            Decalage = Me.ClientRectangle.Width - RectangleImage.Width - RectangleTexte.Width
                             If (Decalage > 0) Then
                                 RectangleImage.X += Decalage
                                 RectangleTexte.X += Decalage
@@ -739,7 +740,7 @@ Namespace Controles
                     Case ContentAlignment.MiddleLeft, ContentAlignment.MiddleCenter, ContentAlignment.MiddleRight
 
                         If (TextAlign = ContentAlignment.MiddleCenter) Then
-                            Decalage = (e.ClipRectangle.Width - RectangleImage.Width - RectangleTexte.Width) \ 2
+                            Decalage = (Me.ClientRectangle.Width - RectangleImage.Width - RectangleTexte.Width) \ 2
                             If (Decalage > 0) Then
                                 RectangleImage.X += Decalage
                                 RectangleTexte.X += Decalage
@@ -751,7 +752,7 @@ Namespace Controles
                                 Format.LineAlignment = StringAlignment.Center
                             End If
                         ElseIf (TextAlign = ContentAlignment.MiddleRight) Then
-                            Decalage = e.ClipRectangle.Width - RectangleImage.Width - RectangleTexte.Width
+                            Decalage = Me.ClientRectangle.Width - RectangleImage.Width - RectangleTexte.Width
                             If (Decalage > 0) Then
                                 RectangleImage.X += Decalage
                                 RectangleTexte.X += Decalage
@@ -773,12 +774,12 @@ Namespace Controles
 
                         ' The middle row centres the image and the text each on its own within the
                         ' height.
-                        Centrage = (e.ClipRectangle.Height - RectangleImage.Height) \ 2
+                        Centrage = (Me.ClientRectangle.Height - RectangleImage.Height) \ 2
                         If (Centrage > 0) Then
                             RectangleImage.Y += Centrage
                         End If
 
-                        Centrage = (e.ClipRectangle.Height - RectangleTexte.Height) \ 2
+                        Centrage = (Me.ClientRectangle.Height - RectangleTexte.Height) \ 2
                         If (Centrage > 0) Then
                             RectangleTexte.Y += Centrage
                         End If
@@ -786,7 +787,7 @@ Namespace Controles
                     Case ContentAlignment.BottomLeft, ContentAlignment.BottomCenter, ContentAlignment.BottomRight
 
                         If (TextAlign = ContentAlignment.BottomCenter) Then
-                            Decalage = (e.ClipRectangle.Width - RectangleImage.Width - RectangleTexte.Width) \ 2
+                            Decalage = (Me.ClientRectangle.Width - RectangleImage.Width - RectangleTexte.Width) \ 2
                             If (Decalage > 0) Then
                                 RectangleImage.X += Decalage
                                 RectangleTexte.X += Decalage
@@ -798,7 +799,7 @@ Namespace Controles
                                 Format.LineAlignment = StringAlignment.Far
                             End If
                         ElseIf (TextAlign = ContentAlignment.BottomRight) Then
-                            Decalage = e.ClipRectangle.Width - RectangleImage.Width - RectangleTexte.Width
+                            Decalage = Me.ClientRectangle.Width - RectangleImage.Width - RectangleTexte.Width
                             If (Decalage > 0) Then
                                 RectangleImage.X += Decalage
                                 RectangleTexte.X += Decalage
@@ -821,12 +822,12 @@ Namespace Controles
 
                         ' The bottom row pushes both to the bottom, then raises the text by half
                         ' the height difference so it sits centred on the image.
-                        Decalage = e.ClipRectangle.Height - RectangleImage.Height
+                        Decalage = Me.ClientRectangle.Height - RectangleImage.Height
                         If (Decalage > 0) Then
                             RectangleImage.Y += Decalage
                         End If
 
-                        Decalage = e.ClipRectangle.Height - RectangleTexte.Height
+                        Decalage = Me.ClientRectangle.Height - RectangleTexte.Height
                         If (Decalage > 0) Then
                             RectangleTexte.Y += Decalage
                         End If

@@ -73,7 +73,7 @@ Namespace Controles
 		End Sub
 
 		Private Sub ChargerPolices()
-			Dim l As New List(Of String), FontFamily As FontFamily
+			Dim l As New List(Of String), FontFamily As FontFamily, Selection As Object = SelectedItem
 
 			Items.Clear()
 
@@ -84,8 +84,9 @@ Namespace Controles
 			Next
 
 			Items.AddRange(l.ToArray)
-			' At least one family must qualify, or selecting index 0 fails on an empty list.
-			SelectedIndex = 0
+			' At least one family must qualify, or selecting index 0 fails on an empty list. A font
+			' already chosen stays selected.
+			If Selection IsNot Nothing AndAlso Items.Contains(Selection) Then SelectedItem = Selection Else SelectedIndex = 0
 		End Sub
 		Protected Overrides Sub OnDrawItem(e As DrawItemEventArgs)
 			Dim PoliceTexte As String, Font As Font = Nothing
@@ -111,6 +112,7 @@ Namespace Controles
 						Hauteur = e.Graphics.MeasureString(PoliceTexte, Font).Height
 					End If
 
+					Font.Dispose()
 					If Not _UtiliserPoliceControl Then
 						' Scales the size so the text height fills the row. For example, size 9
 						' with a 15 px row and an 18 px measured height gives 7.5.

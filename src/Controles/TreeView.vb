@@ -98,8 +98,8 @@ Public Class TreeView
     End Sub
 
     Protected Overloads Overrides Sub OnBeforeCollapse(ByVal e As System.Windows.Forms.TreeViewCancelEventArgs)
-        ' The flag records the last mouse press. It is set before the tree reacts to the double
-        ' click, so the toggle is cancelled here.
+        ' The flag records a double click from its mouse press to its release. It is set before
+        ' the tree reacts to the double click, so the toggle is cancelled here.
         If _DoubleClic AndAlso _EmpecherDevelopperReduireDoubleClic Then
             e.Cancel = True
         End If
@@ -132,6 +132,12 @@ Public Class TreeView
         End If
 
         MyBase.OnMouseDown(e)
+    End Sub
+
+    Protected Overloads Overrides Sub OnMouseUp(ByVal e As System.Windows.Forms.MouseEventArgs)
+        ' The tree has reacted to the double click by now: later expands and collapses go through.
+        _DoubleClic = False
+        MyBase.OnMouseUp(e)
     End Sub
 
     Protected Overloads Overrides Sub OnNodeMouseClick(ByVal e As System.Windows.Forms.TreeNodeMouseClickEventArgs)
