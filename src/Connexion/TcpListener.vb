@@ -294,19 +294,26 @@ Namespace Connexion
         End Sub
 
         Private Sub DemarrerLectureAsynchrone(ByVal Client As Client)
-            SyncLock _SyncObjet
-                If Client IsNot Nothing Then
+            Try
+                SyncLock _SyncObjet
+                    If Client IsNot Nothing Then
 
-                    'Redimentionner le buffer si la globale a été modifiée entre temps
-                    If Client.BufferLecture.Length <> _TailleBufferLecture Then
-                        ReDim Client.BufferLecture(_TailleBufferLecture - 1)
+                        'Redimentionner le buffer si la globale a été modifiée entre temps
+                        If Client.BufferLecture.Length <> _TailleBufferLecture Then
+                            ReDim Client.BufferLecture(_TailleBufferLecture - 1)
+                        End If
+
+                        'Lecture asynchrone
+                        Client.Stream.BeginRead(Client.BufferLecture, 0, Client.BufferLecture.Length, AddressOf BeginReadCallBack, Client)
+
                     End If
-
-                    'Lecture asynchrone
-                    Client.Stream.BeginRead(Client.BufferLecture, 0, Client.BufferLecture.Length, AddressOf BeginReadCallBack, Client)
-
-                End If
-            End SyncLock
+                End SyncLock
+            Catch ex As Exception
+                ' A client closed meanwhile, by a handler or by the peer, is closed as a failed
+                ' read would close it; FermerClient announces it only if it is still listed.
+                TraceApp.Ecrire(TraceLevel.Info, ex)
+                FermerClient(Client.InfoClient.IpDistanteEndPoint)
+            End Try
         End Sub
 
         ''' <summary>
