@@ -91,6 +91,11 @@ Public Class FonctionsTests
         Assert.Equal("6629fae49393a05397450978507c4ef1", Digest.response)
         Assert.Contains(",nc=00000001,qop=""auth"",response=""6629fae49393a05397450978507c4ef1""", Digest.ToString())
         Assert.StartsWith("Authorization: Digest username=""Mufasa"",realm=""testrealm@host.com""", Digest.ToString())
+        ' With integrity protection the request body enters HA2.
+        Dim Integrite As New Authentification With {.username = "Mufasa", .password = "Circle Of Life", .realm = "testrealm@host.com", .method = "POST", .body = "a=1",
+                                                    .uri = "/dir/index.html", .nonce = "dcd98b7102dd2f0e8b11d0f600bfb0c093", .qop = "auth-int", .cnonce = "0a4f113b"}
+        Cryptographie.CalculerAuthentificationHttp(Integrite)
+        Assert.Equal("550f980f566db739dfb2622ccb708ca7", Integrite.response)
         Digest.ModeAuthentification = Authentification.EnumModeAuthentification.Basic
         Assert.Equal("", Digest.ToString())
     End Sub

@@ -190,7 +190,8 @@ Public Class Cryptographie
 
         'HA2
         If Authentification.qop = "auth-int" Then
-            Retour = Authentification.method & ":" & Authentification.uri & ":" & Ha1
+            ' Integrity protection hashes the request body into HA2.
+            Retour = Authentification.method & ":" & Authentification.uri & ":" & CalculerHachageMD5(Authentification.body).ToLowerInvariant()
         Else
             Retour = Authentification.method & ":" & Authentification.uri
         End If
@@ -244,6 +245,7 @@ Public Class Authentification
     Public algorithm As String = ""                             'reçu du serveur
     Public qop As String = ""                                   'reçu du serveur
     Public response As String = ""                              'Hash
+    Public body As String = ""                                  'Corps de la requête (qop auth-int)
     ''' <summary>
     ''' Each instance gets a new 32-character hex cnonce, taken from a GUID with its dashes removed.
     ''' </summary>
