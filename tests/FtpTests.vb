@@ -59,15 +59,15 @@ Public Class FtpTests
         Assert.False(Client.ConnexionEnCours)
 
         Dim Local As String = DossierTemporaire()
-        Dim Sources As String() = {Path.Combine(Local, "un.bin"), Path.Combine(Local, "deux.txt")}
+        Dim Sources As String() = {Path.Combine(Local, "un.bin"), Path.Combine(Local, "deux fichier.txt")}
         File.WriteAllBytes(Sources(0), Enumerable.Range(0, 300000).Select(Function(i) CByte(i Mod 253)).ToArray())
         File.WriteAllText(Sources(1), "deuxième fichier")
-        ' A file already there is replaced.
-        File.WriteAllText(Path.Combine(_Racine, "depot", "deux.txt"), "ancien")
-        Dim Envoi = Resultat(Client, Sub() Client.EnvoyerFichiers(Sources, {"/depot/un.bin", "/depot/deux.txt"}))
+        ' A file already there, its name with a space, is replaced.
+        File.WriteAllText(Path.Combine(_Racine, "depot", "deux fichier.txt"), "ancien")
+        Dim Envoi = Resultat(Client, Sub() Client.EnvoyerFichiers(Sources, {"/depot/un.bin", "/depot/deux fichier.txt"}))
         Assert.Equal(250, Envoi.Item1)
         Assert.Contains("UploadFile > /depot/un.bin.tmp", Envoi.Item2)
-        Assert.Contains("DeleteFile > /depot/deux.txt", Envoi.Item2)
+        Assert.Contains("DeleteFile > /depot/deux fichier.txt", Envoi.Item2)
         For Each Source In Sources
             Assert.Equal(File.ReadAllBytes(Source), File.ReadAllBytes(Path.Combine(_Racine, "depot", Path.GetFileName(Source))))
         Next
@@ -76,9 +76,9 @@ Public Class FtpTests
 
         Progressions.Clear()
         Dim Retour As String() = {Path.Combine(Local, "un.retour"), Path.Combine(Local, "deux.retour")}
-        Dim Telechargement = Resultat(Client, Sub() Client.TelechargerFichiers({"/depot/un.bin", "/depot/deux.txt"}, Retour))
+        Dim Telechargement = Resultat(Client, Sub() Client.TelechargerFichiers({"/depot/un.bin", "/depot/deux fichier.txt"}, Retour))
         Assert.True(Telechargement.Item1 > 0)
-        Assert.Contains("DownloadFile > /depot/deux.txt", Telechargement.Item2)
+        Assert.Contains("DownloadFile > /depot/deux fichier.txt", Telechargement.Item2)
         Assert.Equal(File.ReadAllBytes(Sources(0)), File.ReadAllBytes(Retour(0)))
         Assert.Equal(File.ReadAllBytes(Sources(1)), File.ReadAllBytes(Retour(1)))
         Assert.NotEmpty(Progressions)
@@ -91,6 +91,39 @@ Public Class FtpTests
         Dim EchecEnvoi = Resultat(Refus, Sub() Refus.EnvoyerFichiers(Sources(1), "/depot/trois.txt"))
         Assert.Equal(-1, EchecEnvoi.Item1)
         Assert.False(File.Exists(Path.Combine(_Racine, "depot", "trois.txt")))
+
+        ' A long listing line gives the whole name, spaces included, and the size.
+        Dim Info As New FtpInfoFichier("/depot", "-rw-r--r--   1 syvivex syvivex   16 Mar 10 10:00 deux fichier.txt")
+        Assert.Equal("/depot/deux fichier.txt", Info.FichierComplet)
+        Assert.Equal(16, Info.Taille)
+    End Sub
+
+    <Fact>
+    Public Sub CancelEndsTheWholeBatch()
+        Dim Client As New FTP("127.0.0.1", _Port, "syvivex", "secret", 10, True) With {.AfficherProgression = True}
+        Dim Debut As New ManualResetEvent(False)
+        ' The first progress holds the transfer long enough for the cancellation to arrive.
+        AddHandler Client.Progression, Sub(p) If Not Debut.WaitOne(0) Then Debut.Set() : Thread.Sleep(300)
+        Dim Local As String = DossierTemporaire()
+        Dim Grand As String = Path.Combine(Local, "grand.bin"), Petit As String = Path.Combine(Local, "petit.txt")
+        File.WriteAllBytes(Grand, New Byte(1999999) {})
+        File.WriteAllText(Petit, "local")
+
+        ' Cancelled during the first upload, the second file is not sent.
+        Client.EnvoyerFichiers({Grand, Petit}, {"/depot/grand.bin", "/depot/petit.txt"})
+        Assert.True(Debut.WaitOne(30000))
+        Client.FermerConnexion()
+        Assert.False(File.Exists(Path.Combine(_Racine, "depot", "petit.txt.tmp")))
+        Assert.False(Client.ConnexionEnCours)
+
+        ' Cancelled during the first download, the local copy of the second stays.
+        File.Copy(Grand, Path.Combine(_Racine, "depot", "grand.bin"))
+        File.WriteAllText(Path.Combine(_Racine, "depot", "petit.txt"), "serveur")
+        Debut.Reset()
+        Client.TelechargerFichiers({"/depot/grand.bin", "/depot/petit.txt"}, {Path.Combine(Local, "grand.retour"), Petit})
+        Assert.True(Debut.WaitOne(30000))
+        Client.FermerConnexion()
+        Assert.Equal("local", File.ReadAllText(Petit))
     End Sub
 
 End Class

@@ -211,7 +211,7 @@ Public Class FTP
   Private Sub ThreadEnvoyerFichiers()
     Dim CodeRetour As Integer
     Dim ConnexionFtp As FtpWebRequest = Nothing
-    Dim StreamDestination As Stream
+    Dim StreamDestination As Stream = Nothing
     Dim fsSource As FileStream = Nothing
     Dim Buffer() As Byte = New Byte(TAILLE_BUFFER - 1) {}
     Dim x As Integer, OctetsLus As Integer
@@ -309,12 +309,16 @@ Public Class FTP
           ConnexionFtp.RenameTo = System.IO.Path.GetFileName(_FichierDestination(x))
           CodeRetour = ExecuterCommande(ConnexionFtp)
           sbReponseServeur.AppendLine("[" & CodeRetour & "] Rename > " & FichierTemporaire)
+        Else
+          ' A cancelled transfer ends the batch: the files after it are not sent.
+          Exit For
         End If
       Next
     Catch ex As ThreadAbortException
       ' Reached when FermerConnexion aborts the thread. Setting the flag suppresses
-      ' ResultatCommande.
+      ' ResultatCommande. The abort goes on after this block, so the operation ends here.
       _AnnulerTransfert = True
+      _ConnexionEnCours = False
       ' Ne rien faire, le transfert est terminé
     Catch ex As Exception
       TraceApp.Ecrire(ex)
@@ -324,6 +328,9 @@ Public Class FTP
     Finally
       If Not fsSource Is Nothing Then
         fsSource.Close()
+      End If
+      If Not StreamDestination Is Nothing Then
+        StreamDestination.Close()
       End If
     End Try
     ' Cleared before the event, so handlers see the operation as finished.
@@ -335,7 +342,7 @@ Public Class FTP
 
   Private Sub ThreadTelechargerFichiers()
     Dim CodeRetour As Integer
-    Dim ftpResponse As FtpWebResponse
+    Dim ftpResponse As FtpWebResponse = Nothing
     Dim StreamSource As Stream
     Dim fsDestination As FileStream = Nothing
     Dim Buffer() As Byte = New Byte(TAILLE_BUFFER - 1) {}
@@ -403,9 +410,12 @@ Public Class FTP
         fsDestination.Close()
         StreamSource.Close()
         ftpResponse.Close()
+        ' A cancelled download ends the batch: the local files after it are left as they are.
+        If (_AnnulerTransfert = True) Then Exit For
       Next
     Catch ex As ThreadAbortException
       _AnnulerTransfert = True
+      _ConnexionEnCours = False
       ' Ne rien faire, le transfert est terminé
     Catch ex As Exception
       TraceApp.Ecrire(ex)
@@ -414,6 +424,9 @@ Public Class FTP
     Finally
       If Not fsDestination Is Nothing Then
         fsDestination.Close()
+      End If
+      If Not ftpResponse Is Nothing Then
+        ftpResponse.Close()
       End If
     End Try
     _ConnexionEnCours = False
@@ -475,7 +488,7 @@ Public Class FTP
     Dim Buffer() As Byte = New Byte(TAILLE_BUFFER - 1) {}
     Dim InfoFichiers As String()
     Dim ConnexionFtp As FtpWebRequest
-    Dim ftpResponse As FtpWebResponse
+    Dim ftpResponse As FtpWebResponse = Nothing
     Dim StreamRetour As Stream
     Try
       ConnexionFtp = CreerConnexion(RepertoireDistant)
@@ -500,6 +513,7 @@ Public Class FTP
       ftpResponse.Close()
     Catch ex As Exception
       TraceApp.Ecrire(ex)
+      If Not ftpResponse Is Nothing Then ftpResponse.Close()
       ' Retourner un tableau vide en cas d'erreur
       Return lisFichiers.ToArray()
     End Try

@@ -33,8 +33,9 @@ Public Class FtpInfoFichier
 
 #Region " Constructeur "
     ''' <summary>
-    ''' Unix-style long listings have over eight fields: size is field 4, name field 8. Otherwise
-    ''' the first field is the name. Taille stays 0 when missing or not a number.
+    ''' Unix-style long listings have over eight fields: size is field 4, the name the fields from
+    ''' 8 on. Otherwise the whole line is the name. Names keep single spaces between their words.
+    ''' Taille stays 0 when missing or not a number.
     ''' </summary>
     Public Sub New(ByVal RepertoireDistant As String, ByVal ReponseServeur As String)
         Dim ListeElements() As String
@@ -43,9 +44,9 @@ Public Class FtpInfoFichier
 
         If ListeElements.Length > 8 Then
             Long.TryParse(ListeElements(4), _Taille)
-            _NomFichier = ListeElements(8)
+            _NomFichier = String.Join(" ", ListeElements, 8, ListeElements.Length - 8)
         Else
-            _NomFichier = ListeElements(0)
+            _NomFichier = String.Join(" ", ListeElements)
         End If
 
         ' Adds the slash only when missing, so "/pub" and "/pub/" both give "/pub/a.txt".
