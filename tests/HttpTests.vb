@@ -102,8 +102,10 @@ Public Class HttpTests
         Assert.Equal(_Contenu, Derniere().Item3)
         Assert.Equal("reçu 5000", File.ReadAllText(Fichier))
 
-        ' A refused connection ends without a code.
+        ' A refused connection, or a response that cannot be written, ends without a code.
         Client.Requete("GET", "http://127.0.0.1:1/")
+        Assert.Null(Resultat.Code)
+        Client.Requete("GET", _Url & "fichier", "/dev/full")
         Assert.Null(Resultat.Code)
     End Sub
 

@@ -330,8 +330,10 @@ Public Class HTTP
   Private Sub ExecuterRequete()
     ' Set before queueing, so TransfertEnCours is already True when Requete returns in
     ' asynchronous mode. In synchronous mode Requete returns only after TransfertTerminer has been
-    ' raised. A cancellation asked for an earlier request does not carry over to this one.
+    ' raised. A cancellation asked for an earlier request does not carry over to this one, nor
+    ' does its progress.
     _AnnulerTransfert = False
+    _Progression = 0
     _TransfertEnCours = True
     If Not _Asynchrone Then
       ExecuterRequete(Nothing)
@@ -507,10 +509,20 @@ Public Class HTTP
         End If
       End If
     Catch Ex As Exception
+      ' A transfer that failed did not end at the server: no code is returned, and the error is
+      ' traced.
+      Resultat.Code = Nothing
+      TraceApp.Ecrire(Ex)
     Finally
       ' Libère tout.
       If FichierReponse IsNot Nothing Then
-        FichierReponse.Close()
+        Try
+          FichierReponse.Close()
+        Catch Ex As Exception
+          ' The last write of the response file failed: the transfer failed as well.
+          Resultat.Code = Nothing
+          TraceApp.Ecrire(Ex)
+        End Try
       End If
       FichierReponse = Nothing
 
