@@ -52,6 +52,10 @@ Public Class GPSTests
         Assert.InRange(GPS.DistanceLoiCosinus(Depart, Arrivee), 968800 * Echelle, 968950 * Echelle)
         Assert.InRange(GPS.DistanceLoxodromique(Depart, Arrivee), 969995 - 1, 969995 + 1)
         Assert.InRange(GPS.DistancePythagore(Depart, Arrivee), 965000 * Echelle, 972000 * Echelle)
+        Assert.Equal(0.0, GPS.DistanceLoiCosinus(New Coordonnee(0.08, 1), New Coordonnee(0.08, 1)))
+        ' A leading minus covers the minutes and seconds.
+        Proche(New Coordonnee(-48.8567, -2.5), New Coordonnee("-48°51'24""", "-2°30'"), 0.0001)
+        Proche(New Coordonnee(-48.1173, 0), New Coordonnee("-4807.038", "0"), 0.0001)
 
         Assert.InRange(GPS.Angle(Depart, Arrivee), 9.1197, 9.1199)
         Assert.InRange(GPS.AngleLoxodromique(Depart, Arrivee), 10.1405, 10.1407)

@@ -95,6 +95,8 @@ Public Class GPS
 
             If (Coordonnees.Chars(0) = "+"c) OrElse (Coordonnees.Chars(0) = "-"c) Then
                 Debut = 1
+                ' A leading minus applies to the whole value, minutes and seconds included.
+                MoinsDevant = (Coordonnees.Chars(0) = "-"c)
             Else
                 Debut = 0
                 ' A leading sign is parsed by TryParse and takes precedence, so S or W only
@@ -126,8 +128,8 @@ Public Class GPS
                     Double.TryParse(Elements(2), NumberStyles.Float, CultureInfo.InvariantCulture, Partie3)
             End Select
 
-            ' 48, 51, 24 gives 48 + 0.85 + 0.00667 = 48.8567.
-            Partie1 = Partie1 + (Partie2 / 60.0) + (Partie3 / 3600.0)
+            ' 48, 51, 24 gives 48 + 0.85 + 0.00667 = 48.8567; the sign is applied below.
+            Partie1 = Abs(Partie1) + (Partie2 / 60.0) + (Partie3 / 3600.0)
 
             If MoinsDevant Then
                 Partie1 = -Partie1
@@ -207,7 +209,8 @@ Public Class GPS
         dLat2 = ConvertirEnRadian(Coordonnee2.Latitude)
         dLon = ConvertirEnRadian(Coordonnee2.Longitude - Coordonnee1.Longitude)
 
-        Return (RAYON_SEMI_MAJOR * Acos(Sin(dLat1) * Sin(dLat2) + Cos(dLat1) * Cos(dLat2) * Cos(dLon)))
+        ' Rounding can take the cosine just past 1 for two equal points; it is kept within [-1, 1].
+        Return (RAYON_SEMI_MAJOR * Acos(Max(-1.0, Min(1.0, Sin(dLat1) * Sin(dLat2) + Cos(dLat1) * Cos(dLat2) * Cos(dLon)))))
     End Function
 
     ' Pythagore Rayon Moyen --> Longues distances
