@@ -20,6 +20,10 @@ Public Class ImageTests
         Dim Lue As Bitmap = Fonctions.Image.Lire(Fichier)
         Assert.Equal(New Size(40, 20), Lue.Size)
         Assert.Equal(Color.Blue.ToArgb, Lue.GetPixel(2, 2).ToArgb)
+        ' The copy keeps the resolution read from the file.
+        Using Original As New Bitmap(Fichier)
+            Assert.Equal(Original.HorizontalResolution, Lue.HorizontalResolution)
+        End Using
         File.Delete(Fichier)
         Assert.Null(Fonctions.Image.Lire(Fichier))
 
@@ -37,6 +41,8 @@ Public Class ImageTests
         Assert.Equal(New Size(20, 10), Fonctions.Image.Redimensionner(Lue, New Size(20, 20)).Size)
         Assert.Equal(New Size(40, 20), Fonctions.Image.Redimensionner(Lue, New Size(100, 100)).Size)
         Assert.Equal(New Size(100, 100), Fonctions.Image.Redimensionner(Lue, New Size(100, 100), False).Size)
+        ' An indexed image, as a GIF is, is resized too.
+        Assert.Equal(New Size(20, 10), Fonctions.Image.Redimensionner(New Bitmap(40, 20, PixelFormat.Format8bppIndexed), New Size(20, 20)).Size)
 
         Dim Gris As Color = Fonctions.Image.ConvertirNiveauGris(Lue).GetPixel(30, 15)
         Assert.InRange(CInt(Gris.R), 123, 126)

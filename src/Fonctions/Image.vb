@@ -198,6 +198,8 @@ Public Class Image
           ' GDI+ needs the source stream for the whole life of a bitmap loaded from it. Copying
           ' into a new Bitmap removes that dependency, so the MemoryStream can be disposed.
           BitmapClone = New Bitmap(CType(BitmapTemp, System.Drawing.Image))
+          ' The copy takes the resolution of the image read, not the screen's.
+          BitmapClone.SetResolution(BitmapTemp.HorizontalResolution, BitmapTemp.VerticalResolution)
           BitmapTemp.Dispose()
         End Using
       End If
@@ -208,7 +210,7 @@ Public Class Image
   End Function
 
   Public Shared Function ConvertirBitmapClone(ByVal Octets() As Byte, Optional ByVal RectangleImage As Rectangle = Nothing) As Bitmap
-    Dim BitmapTemp As Bitmap
+    Dim BitmapTemp As Bitmap = Nothing
     Dim Image As Bitmap = Nothing
 
     Try
@@ -231,6 +233,8 @@ Public Class Image
       End If
     Catch Ex As Exception
 
+    Finally
+      If BitmapTemp IsNot Nothing Then BitmapTemp.Dispose()
     End Try
 
     Return Image
@@ -252,6 +256,8 @@ Public Class Image
         ' released when ImageTemp is disposed.
         ImageTemp = New Bitmap(Fichier) ' Utiliser Image.FromFile(Me.Image) provoque un deadlock.
         Image = New Bitmap(CType(ImageTemp, System.Drawing.Image))
+        ' The copy takes the resolution of the file, not the screen's.
+        Image.SetResolution(ImageTemp.HorizontalResolution, ImageTemp.VerticalResolution)
       End If
     Catch Ex As Exception
       ' Read errors are traced and give Nothing. A missing file gives Nothing without a trace.
@@ -367,8 +373,13 @@ Public Class Image
       End If
     End If
 
-    ' Créer un bitmap vierge avec la bonne échelle au même format de pixel.
-    BitmapRedimensionne = New Bitmap(Dimension.Width, Dimension.Height, Bitmap.PixelFormat)
+    ' Créer un bitmap vierge avec la bonne échelle au même format de pixel. An indexed format, such
+    ' as a GIF's, cannot be drawn on, so its copy is made in 32 bits.
+    If (Bitmap.PixelFormat And PixelFormat.Indexed) = PixelFormat.Indexed Then
+      BitmapRedimensionne = New Bitmap(Dimension.Width, Dimension.Height, PixelFormat.Format32bppArgb)
+    Else
+      BitmapRedimensionne = New Bitmap(Dimension.Width, Dimension.Height, Bitmap.PixelFormat)
+    End If
 
     ' Attribue la couleur de transparence si le bitmap originel est sur 32 bits.
     If System.Drawing.Image.GetPixelFormatSize(Bitmap.PixelFormat) = 32 Then
