@@ -50,6 +50,8 @@ Public Class FichierTests
         Fichier.EcrireTexte(Texte, "é1", Encoding.UTF8)
         Fichier.EcrireTexte(Texte, "é2", Encoding.UTF8)
         Assert.Equal("é1é2", Fichier.LireTexte(Texte, Encoding.UTF8))
+        ' A text that cannot be written is an error for the caller.
+        Assert.ThrowsAny(Of IOException)(Sub() Fichier.EcrireTexte(Path.Combine(Dossier, "absent", "texte.txt"), "perdu", Encoding.UTF8))
 
         Assert.Equal("ab.txt", Fichier.ObtenirNomFichierValide("a/b" & ChrW(0) & ".txt"))
         Assert.True(Directory.Exists(Fichier.ObtenirRepertoireData()))

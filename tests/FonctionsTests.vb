@@ -124,6 +124,27 @@ Public Class FonctionsTests
         SerialiserXml.Ecrire(Fichier & ".xml", Original)
         Assert.Contains("<Nom>été</Nom>", File.ReadAllText(Fichier & ".xml"))
         Assert.Equal(Original.Nom, CType(SerialiserXml.Lire(Fichier & ".xml", GetType(Objet)), Objet).Nom)
+        ' A read-only file is read.
+        File.SetAttributes(Fichier & ".xml", FileAttributes.ReadOnly)
+        Assert.Equal(Original.Nom, CType(SerialiserXml.Lire(Fichier & ".xml", GetType(Objet)), Objet).Nom)
+        File.SetAttributes(Fichier & ".xml", FileAttributes.Normal)
+
+        ' An object that fails to serialise leaves the files as they were.
+        SerialiserBinary.Ecrire(Fichier & ".bin", New Defaillant)
+        SerialiserXml.Ecrire(Fichier & ".xml", New Defaillant)
+        Assert.Equal(Original.Valeurs, CType(SerialiserBinary.Lire(Fichier & ".bin"), Objet).Valeurs)
+        Assert.Equal(Original.Nom, CType(SerialiserXml.Lire(Fichier & ".xml", GetType(Objet)), Objet).Nom)
     End Sub
+
+    Public Class Defaillant
+        Public Property Nom As String = "défaillant"
+        Public Property Valeur As String
+            Get
+                Throw New InvalidOperationException("illisible")
+            End Get
+            Set(value As String)
+            End Set
+        End Property
+    End Class
 
 End Class

@@ -123,7 +123,9 @@ Namespace Fonctions
         swFichier = New StreamWriter(fsFichier, Encodage)
         swFichier.Write(Texte)
       Catch ex As Exception
-
+        ' The error is logged and then passed on to the caller: the text was not written.
+        TraceApp.Ecrire(ex)
+        Throw
       Finally
         If Not swFichier Is Nothing Then swFichier.Close()
         If Not fsFichier Is Nothing Then fsFichier.Close()

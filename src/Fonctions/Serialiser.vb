@@ -11,8 +11,11 @@ Namespace Fonctions
 			Dim writer As FileStream = Nothing
 			Try
 				Dim bf As BinaryFormatter = New BinaryFormatter
+				' Serialised in memory first, so that a failure leaves the file as it was.
+				Dim Memoire As New MemoryStream
+				bf.Serialize(Memoire, Objet)
 				writer = New FileStream(NomFichier, FileMode.Create, FileAccess.ReadWrite, FileShare.ReadWrite)
-				bf.Serialize(writer, Objet)
+				Memoire.WriteTo(writer)
 			Catch ex As Exception
 				TraceApp.Ecrire(ex)
 			Finally
@@ -30,6 +33,8 @@ Namespace Fonctions
 				bf.Serialize(writer, Objet)
 			Catch ex As Exception
 				TraceApp.Ecrire(ex)
+				' No bytes rather than the part written before the error.
+				Return Nothing
 			Finally
 				If writer IsNot Nothing Then
 					writer.Close()
@@ -96,8 +101,12 @@ Namespace Fonctions
 					Options = New XmlWriterSettings
 					Options.Indent = True
 				End If
-				writer = XmlWriter.Create(Fichier, Options)
+				' Serialised in memory first, so that a failure leaves the file as it was.
+				Dim Memoire As New MemoryStream
+				writer = XmlWriter.Create(Memoire, Options)
 				xs.Serialize(writer, Objet, xns)
+				writer.Close()
+				File.WriteAllBytes(Fichier, Memoire.ToArray())
 			Catch ex As Exception
 				TraceApp.Ecrire(ex)
 			Finally
@@ -131,6 +140,8 @@ Namespace Fonctions
 				xs.Serialize(xw, Objet, xns)
 			Catch ex As Exception
 				TraceApp.Ecrire(ex)
+				' No bytes rather than the part written before the error, or no stream at all.
+				Return Nothing
 			Finally
 				If xw IsNot Nothing Then
 					xw.Close()
@@ -161,7 +172,8 @@ Namespace Fonctions
 			If File.Exists(Fichier) Then
 				Try
 					Dim xs As XmlSerializer = New XmlSerializer(TypeObjet, NouveauxAttributsXml)
-					FichierOuvert = New FileStream(Fichier, FileMode.Open)
+					' Read access alone, so that a read-only file can be read.
+					FichierOuvert = New FileStream(Fichier, FileMode.Open, FileAccess.Read)
 					reader = XmlReader.Create(FichierOuvert, Options)
 					Objet = xs.Deserialize(reader)
 				Catch ex As Exception
