@@ -172,8 +172,12 @@ Public Class Archive
             'Retour au début
             FluxEntree.Position = 0
 
-            'Décompression
-            FluxDecompression.Read(Octets, 0, Octets.Length)
+            'Décompression, bloc par bloc: a Read may return fewer bytes than asked.
+            Dim Position As Integer = 0, Lus As Integer = -1
+            While Position < Octets.Length AndAlso Lus <> 0
+                Lus = FluxDecompression.Read(Octets, Position, Octets.Length - Position)
+                Position += Lus
+            End While
 
         Catch ex As Exception
             'Ecriture de l'erreur dans la sortie

@@ -181,6 +181,9 @@ Public Class Conversion
     ''' <remarks></remarks>
     Public Shared Function TimeSpanToString(ByVal Temps As TimeSpan, Optional ByVal Format As String = "hh:mm:ss.fff") As String
 
+        ' A negative duration is written as its length after a minus sign.
+        If Temps < TimeSpan.Zero Then Return "-" & TimeSpanToString(Temps.Negate(), Format)
+
         Select Case Format
 
             ' Format strings are matched exactly, and a bracket marks a part shown only when
@@ -189,8 +192,8 @@ Public Class Conversion
             ' "[d].hh:mm:ss.fff" gives "02:03:04.500".
             Case "d.hh:mm:ss.fff", "[d].hh:mm:ss.fff"
 
-                ' Days is an Integer Or-ed with a Boolean, so any nonzero day count, negative
-                ' included, selects the day form.
+                ' Days is an Integer Or-ed with a Boolean, so any nonzero day count selects the
+                ' day form.
                 If Temps.Days Or Format = "d.hh:mm:ss.fff" Then
                     Return Temps.ToString("d\.hh\:mm\:ss\.fff")
                 Else

@@ -25,8 +25,8 @@ Public Class Ecran
 
         'Centrer la form
         If Centrer Then
-            BoundsOriginal.X = (Ecran.WorkingArea.Width - BoundsOriginal.Width) \ 2
-            BoundsOriginal.Y = (Ecran.WorkingArea.Height - BoundsOriginal.Height) \ 2
+            BoundsOriginal.X = Ecran.WorkingArea.X + (Ecran.WorkingArea.Width - BoundsOriginal.Width) \ 2
+            BoundsOriginal.Y = Ecran.WorkingArea.Y + (Ecran.WorkingArea.Height - BoundsOriginal.Height) \ 2
         End If
 
         frm.Bounds = BoundsOriginal
