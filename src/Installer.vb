@@ -95,8 +95,11 @@ Partial Public Class Installer
                 processSc.WaitForExit()
                 processSc.Dispose()
             Catch ex As Exception
+                ' The service could not be written or created: the install step fails.
+                Throw
             End Try
         End If
+        processSc.Dispose()
     End Sub
 
 End Class
