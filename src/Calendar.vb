@@ -72,8 +72,7 @@ Public Class Calendar
 #Region "Constantes"
 
     ''' <summary>
-    ''' Each row is 30 minutes, so 48 rows make a day. Paint also hard-codes 20 pixels per 30
-    ''' minutes, so those literals must change together with this value.
+    ''' Each row is 30 minutes, so 48 rows make a day.
     ''' </summary>
     Private Const HAUTEUR_LIGNE As Integer = 20
     ''' <summary>
@@ -230,14 +229,14 @@ Public Class Calendar
 
     Protected Overrides ReadOnly Property CreateParams() As System.Windows.Forms.CreateParams
         Get
-            Dim MesPp As CreateParams = MyBase.CreateParams
+            Dim MesParametres As CreateParams = MyBase.CreateParams
             Select Case Me._BorderStyle
                 Case Windows.Forms.BorderStyle.FixedSingle
-                    MesPp.Style = MesPp.Style Or 8388608
+                    MesParametres.Style = MesParametres.Style Or 8388608
                 Case Windows.Forms.BorderStyle.Fixed3D
-                    MesPp.ExStyle = MesPp.ExStyle Or 131072
+                    MesParametres.ExStyle = MesParametres.ExStyle Or 131072
             End Select
-            Return MesPp
+            Return MesParametres
         End Get
     End Property
 
@@ -388,25 +387,25 @@ Public Class Calendar
     Private Sub AppliquerHauteurLigne()
         Dim MonIndex As Integer
         Dim MaHauteur As Integer
-        Dim MaHauteur2 As Integer
+        Dim MaHauteurDerniereLigne As Integer
 
         If Me._Affichage <> EnumAffichage.Mois Then
             MaHauteur = HAUTEUR_LIGNE
-            MaHauteur2 = MaHauteur
+            MaHauteurDerniereLigne = MaHauteur
         Else
             ' Month rows share the available height, and the last row takes the remainder.
             ' Example: 247 - 23 = 224 px gives rows of 224 \ 6 = 37 px, and the last row 37 + 2 =
             ' 39 px.
             MaHauteur = (Me.dgvCalendrier.Height - Me.dgvCalendrier.ColumnHeadersHeight) \
                             Me.dgvCalendrier.RowCount
-            MaHauteur2 = MaHauteur + ((Me.dgvCalendrier.Height - Me.dgvCalendrier.ColumnHeadersHeight) Mod Me.dgvCalendrier.RowCount)
+            MaHauteurDerniereLigne = MaHauteur + ((Me.dgvCalendrier.Height - Me.dgvCalendrier.ColumnHeadersHeight) Mod Me.dgvCalendrier.RowCount)
         End If
 
         For MonIndex = 0 To Me.dgvCalendrier.RowCount - 1
             If MonIndex <> Me.dgvCalendrier.RowCount - 1 Then
                 Me.dgvCalendrier.Rows(MonIndex).Height = MaHauteur
             Else
-                Me.dgvCalendrier.Rows(MonIndex).Height = MaHauteur2
+                Me.dgvCalendrier.Rows(MonIndex).Height = MaHauteurDerniereLigne
             End If
         Next
     End Sub
@@ -612,7 +611,7 @@ Public Class Calendar
     ''' Any list change, including a property change on an item raised through
     ''' INotifyPropertyChanged, recomputes every reservation's occurrences and the collisions.
     ''' </summary>
-    Private Sub _MesCalendrierItem_ListChanged(sender As Object, e As ComponentModel.ListChangedEventArgs) Handles _Reservations.ListChanged
+    Private Sub _Reservations_ListChanged(sender As Object, e As ComponentModel.ListChangedEventArgs) Handles _Reservations.ListChanged
         Dim MonIndex As Integer
 
         For MonIndex = 0 To Me._Reservations.Count - 1
@@ -675,7 +674,7 @@ Public Class Calendar
         Dim FormatDateString As StringFormat = Nothing
         Dim MaTailleMois As SizeF
         Dim MaTailleNotes As SizeF
-        Dim MonPinceau As Pen = Nothing
+        Dim MonCrayon As Pen = Nothing
         Dim IsOverflow As Boolean
 
         ' The list is cleared only when a rebuild was requested. Otherwise the rectangles from the
@@ -785,14 +784,14 @@ Public Class Calendar
                                     ' Continuations get no top border and a title in parentheses.
                                     If Me._Reservations(MonIndexItem).DateDebutCalcule(MonIndex) >= MaDateCellule Then
                                         MaBordureItem = MaBordureItem Or EnumBordureItem.Haut
-                                        ' Converts minutes to pixels at 20 px per 30-minute row.
+                                        ' Converts minutes to pixels at HAUTEUR_LIGNE px per 30-minute row.
                                         ' Example: a start at 9:10 in a cell starting at 9:00
                                         ' gives 10 * 20 / 30 = 6.67, rounded to 7 px.
-                                        MonHautItem += CInt(Me._Reservations(MonIndexItem).DateDebutCalcule(MonIndex).Subtract(MaDateCellule).TotalMinutes * 20 / 30)
+                                        MonHautItem += CInt(Me._Reservations(MonIndexItem).DateDebutCalcule(MonIndex).Subtract(MaDateCellule).TotalMinutes * HAUTEUR_LIGNE / 30)
                                     End If
                                     If Me._Reservations(MonIndexItem).DateFinCalcule(MonIndex) <= MaDateFinCellule Then
                                         MaBordureItem = MaBordureItem Or EnumBordureItem.Bas
-                                        MonBasItem -= CInt(MaDateFinCellule.Subtract(Me._Reservations(MonIndexItem).DateFinCalcule(MonIndex)).TotalMinutes * 20 / 30)
+                                        MonBasItem -= CInt(MaDateFinCellule.Subtract(Me._Reservations(MonIndexItem).DateFinCalcule(MonIndex)).TotalMinutes * HAUTEUR_LIGNE / 30)
                                     End If
 
                                     ' A 6 px bar at the left edge marks the exact start and end
@@ -828,8 +827,8 @@ Public Class Calendar
             For MonIndex = 0 To 41
                 IsOverflow = False
                 MonRectangleCellule = Me.dgvCalendrier.GetCellDisplayRectangle(MonIndexCol, MonIndexRow, False)
-                MonRectangleItem = New Rectangle(MonRectangleCellule.X + 6, MonRectangleCellule.Y + 6,
-                                                 MonRectangleCellule.Width - 1 - 12 - CInt(MaTailleMois.Width) - 4, CInt(MaTailleMois.Height) + 4)
+                MonRectangleItem = New Rectangle(MonRectangleCellule.X + MARGE_ITEM, MonRectangleCellule.Y + MARGE_ITEM,
+                                                 MonRectangleCellule.Width - 1 - 2 * MARGE_ITEM - CInt(MaTailleMois.Width) - 4, CInt(MaTailleMois.Height) + 4)
 
                 ' Dessiner les Réservations
                 For MonIndexItem = 0 To Me._Reservations.Count - 1
@@ -845,11 +844,11 @@ Public Class Calendar
 
                             If Me._MemoriserRectangleDessin Then Me._RectanglesDessin.Add(New CalendarRectangleDessin(MonRectangleItem, MonIndexItem))
 
-                            ' An item is drawn only if more than 6 px remain below it in the cell.
+                            ' An item is drawn only if more than MARGE_ITEM px remain below it in the cell.
                             ' Otherwise the day is marked as overflowing.
-                            If MonRectangleCellule.Bottom - MonRectangleItem.Bottom > 6 Then
+                            If MonRectangleCellule.Bottom - MonRectangleItem.Bottom > MARGE_ITEM Then
                                 Me.DessinerItemCalendrier(e.Graphics, MonRectangleItem, Nothing, MonIndexItem, EnumBordureItem.Tous, FormatDateString)
-                                MonRectangleItem.Offset(0, CInt(MaTailleMois.Height) + 4 + 6)
+                                MonRectangleItem.Offset(0, CInt(MaTailleMois.Height) + 4 + MARGE_ITEM)
                             Else
                                 IsOverflow = True
                                 ' Leaves only the occurrence loop. Later reservations that match
@@ -865,10 +864,10 @@ Public Class Calendar
                 MonRectangleItem = New Rectangle(MonRectangleCellule.Right - 1 - CInt(MaTailleMois.Width) - 4, MonRectangleCellule.Y, CInt(MaTailleMois.Width) + 4, CInt(MaTailleMois.Height) + 4)
 
                 ' Dessiner l'entête
-                If MonPinceau IsNot Nothing Then MonPinceau.Dispose()
-                MonPinceau = New Pen(Me.dgvCalendrier.GridColor)
-                e.Graphics.DrawLine(MonPinceau, MonRectangleItem.Left, MonRectangleItem.Top, MonRectangleItem.Left, MonRectangleItem.Bottom)
-                e.Graphics.DrawLine(MonPinceau, MonRectangleItem.Left, MonRectangleItem.Bottom, MonRectangleItem.Right, MonRectangleItem.Bottom)
+                If MonCrayon IsNot Nothing Then MonCrayon.Dispose()
+                MonCrayon = New Pen(Me.dgvCalendrier.GridColor)
+                e.Graphics.DrawLine(MonCrayon, MonRectangleItem.Left, MonRectangleItem.Top, MonRectangleItem.Left, MonRectangleItem.Bottom)
+                e.Graphics.DrawLine(MonCrayon, MonRectangleItem.Left, MonRectangleItem.Bottom, MonRectangleItem.Right, MonRectangleItem.Bottom)
                 FormatDateString.Alignment = StringAlignment.Center
                 FormatDateString.LineAlignment = StringAlignment.Center
                 e.Graphics.DrawString(MaDateCellule.Day.ToString, Me.dgvCalendrier.ColumnHeadersDefaultCellStyle.Font, Brushes.Black, MonRectangleItem, FormatDateString)
@@ -899,12 +898,12 @@ Public Class Calendar
         Me._MemoriserRectangleDessin = False
 
         If FormatDateString IsNot Nothing Then FormatDateString.Dispose()
-        If MonPinceau IsNot Nothing Then MonPinceau.Dispose()
+        If MonCrayon IsNot Nothing Then MonCrayon.Dispose()
     End Sub
 
     Private Sub DessinerItemCalendrier(ByVal g As Graphics, ByVal RectangleItem As Rectangle, ByVal RectangleItemReel As Rectangle, ByVal IndexItem As Integer, ByVal Bordure As EnumBordureItem, ByVal FormatChaine As StringFormat)
-        Dim mypinceau As Pen
-        Dim mypinceau2 As SolidBrush
+        Dim MonCrayon As Pen
+        Dim MonPinceau As SolidBrush
         Dim MonRectangleShadow As Rectangle
         Dim MonRectangleItem As Rectangle
         Dim ColorR As Byte
@@ -915,18 +914,18 @@ Public Class Calendar
         ' The selected item gets a gray shadow offset by 4 px, drawn first so the fill covers most
         ' of it.
         If IndexItem = Me._IndexSelection Then
-            mypinceau2 = New SolidBrush(Color.Gray)
+            MonPinceau = New SolidBrush(Color.Gray)
             MonRectangleShadow = RectangleItem
             MonRectangleShadow.Offset(4, 4)
-            g.FillRectangle(mypinceau2, MonRectangleShadow)
-            mypinceau2.Dispose()
-            mypinceau = Pens.Gray
+            g.FillRectangle(MonPinceau, MonRectangleShadow)
+            MonPinceau.Dispose()
+            MonCrayon = Pens.Gray
         Else
-            mypinceau = Pens.DarkGray
+            MonCrayon = Pens.DarkGray
         End If
-        mypinceau2 = New SolidBrush(Me._Reservations(IndexItem).Couleur)
+        MonPinceau = New SolidBrush(Me._Reservations(IndexItem).Couleur)
         ' Dessine l'Item de réservation
-        g.FillRectangle(mypinceau2, RectangleItem)
+        g.FillRectangle(MonPinceau, RectangleItem)
 
         If Me._Affichage <> EnumAffichage.Mois Then
             ' Darker bar colour: each channel minus 32, floored at 0. For example, (200, 100, 20)
@@ -934,10 +933,10 @@ Public Class Calendar
             If Me._Reservations(IndexItem).Couleur.R - 32 > 0 Then ColorR = Me._Reservations(IndexItem).Couleur.R - 32 Else ColorR = 0
             If Me._Reservations(IndexItem).Couleur.G - 32 > 0 Then ColorG = Me._Reservations(IndexItem).Couleur.G - 32 Else ColorG = 0
             If Me._Reservations(IndexItem).Couleur.B - 32 > 0 Then ColorB = Me._Reservations(IndexItem).Couleur.B - 32 Else ColorB = 0
-            mypinceau2.Dispose()
-            mypinceau2 = New SolidBrush(Color.FromArgb(ColorR, ColorG, ColorB))
+            MonPinceau.Dispose()
+            MonPinceau = New SolidBrush(Color.FromArgb(ColorR, ColorG, ColorB))
 
-            g.FillRectangle(mypinceau2, RectangleItemReel)
+            g.FillRectangle(MonPinceau, RectangleItemReel)
 
             MonRectangleItem = New Rectangle(RectangleItemReel.Right + 2, RectangleItem.Top + 2,
                                                  RectangleItem.Right - RectangleItemReel.Right - 4, RectangleItem.Height - 4)
@@ -967,23 +966,23 @@ Public Class Calendar
 
         ' Bordures de l'Item
         If (Bordure And EnumBordureItem.Gauche) = EnumBordureItem.Gauche Then
-            g.DrawLine(mypinceau, RectangleItem.Left, RectangleItem.Top, RectangleItem.Left, RectangleItem.Bottom)
+            g.DrawLine(MonCrayon, RectangleItem.Left, RectangleItem.Top, RectangleItem.Left, RectangleItem.Bottom)
         End If
         If (Bordure And EnumBordureItem.Droite) = EnumBordureItem.Droite Then
-            g.DrawLine(mypinceau, RectangleItem.Right, RectangleItem.Top, RectangleItem.Right, RectangleItem.Bottom)
+            g.DrawLine(MonCrayon, RectangleItem.Right, RectangleItem.Top, RectangleItem.Right, RectangleItem.Bottom)
         End If
         ' Month view always passes Tous, so titles there are never in parentheses.
         If (Bordure And EnumBordureItem.Haut) = EnumBordureItem.Haut Then
-            g.DrawLine(mypinceau, RectangleItem.Left, RectangleItem.Top, RectangleItem.Right, RectangleItem.Top)
+            g.DrawLine(MonCrayon, RectangleItem.Left, RectangleItem.Top, RectangleItem.Right, RectangleItem.Top)
             g.DrawString(Me._Reservations(IndexItem).Titre, Me.dgvCalendrier.DefaultCellStyle.Font, Brushes.Black, MonRectangleItem, FormatChaine)
         Else
             g.DrawString("(" & Me._Reservations(IndexItem).Titre & ")", Me.dgvCalendrier.DefaultCellStyle.Font, Brushes.Black, MonRectangleItem, FormatChaine)
         End If
         If (Bordure And EnumBordureItem.Bas) = EnumBordureItem.Bas Then
-            g.DrawLine(mypinceau, RectangleItem.Left, RectangleItem.Bottom, RectangleItem.Right, RectangleItem.Bottom)
+            g.DrawLine(MonCrayon, RectangleItem.Left, RectangleItem.Bottom, RectangleItem.Right, RectangleItem.Bottom)
         End If
 
-        mypinceau2.Dispose()
+        MonPinceau.Dispose()
     End Sub
 
     Private Sub dgvCalendrier_RowHeadersDefaultCellStyleChanged(sender As Object, e As EventArgs) Handles dgvCalendrier.RowHeadersDefaultCellStyleChanged
