@@ -30,8 +30,8 @@ Public Class BoutonPoussoirRS232
     ''' _DateHeureEvenement defaults to Date.MinValue, so the first change passes. Changes at most
     ''' 30 ms after the last accepted one are discarded: accepted at 0 ms, change at 25 ms ignored.
     ''' </summary>
-    Private WriteOnly Property Bouton As [Boolean]
-        Set(ByVal Value As [Boolean])
+    Private WriteOnly Property Bouton As Boolean
+        Set(ByVal Value As Boolean)
             '30 millisecondes d'anti-rebond sur l'état du bouton poussoir
             Dim Dte As Date = DateTime.Now
             If _Bouton <> Value Then

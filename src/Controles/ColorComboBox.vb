@@ -190,12 +190,12 @@ Public Class ColorComboBox : Inherits System.Windows.Forms.ComboBox
                 EItem = DirectCast(Me.Items.Item(e.Index), ColorItem)
                 B = New SolidBrush(Color.FromArgb(EItem.Id))
                 'Affichage couleur
-                rect = New Rectangle(e.Bounds.Left + 2, e.Bounds.Top + 2, LARGEUR_COULEUR, e.Bounds.Height - 4)
+                rect = New Rectangle(e.Bounds.Left + MARGES, e.Bounds.Top + MARGES, LARGEUR_COULEUR, e.Bounds.Height - 2 * MARGES)
                 e.Graphics.FillRectangle(B, rect)
                 'Trait autour
                 e.Graphics.DrawRectangle(Pens.Black, rect)
                 'Affichage texte
-                rect = New Rectangle(rect.Right + 2, e.Bounds.Top, e.Bounds.Width - rect.Width - 2, e.Bounds.Height)
+                rect = New Rectangle(rect.Right + MARGES, e.Bounds.Top, e.Bounds.Width - rect.Width - MARGES, e.Bounds.Height)
                 ' TextRenderer draws with GDI; the other branch uses GDI+ DrawString, and the two
                 ' can measure and place text differently.
                 If _UtiliserGdi Then

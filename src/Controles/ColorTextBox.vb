@@ -86,10 +86,10 @@ Public Class ColorTextBox : Inherits Panel
     Protected Overrides Sub OnLayout(levent As LayoutEventArgs)
         ' With the default 100 x 21 client area, the swatch is at 4,4, 28 x 13, and the text box
         ' starts at x 36.
-        _RectCouleur = New Rectangle(4, 4, LARGEUR_COULEUR, ClientSize.Height - 8)
+        _RectCouleur = New Rectangle(MARGES, MARGES, LARGEUR_COULEUR, ClientSize.Height - 2 * MARGES)
         If _txtCouleur IsNot Nothing Then
             _txtCouleur.Size = New Size(ClientSize.Width - _txtCouleur.Location.X, ClientSize.Height)
-            _txtCouleur.Location = New Point(_RectCouleur.Right + 4, (ClientSize.Height - _txtCouleur.Height) \ 2)
+            _txtCouleur.Location = New Point(_RectCouleur.Right + MARGES, (ClientSize.Height - _txtCouleur.Height) \ 2)
         End If
         MyBase.OnLayout(levent)
     End Sub
@@ -99,10 +99,10 @@ Public Class ColorTextBox : Inherits Panel
         ' one field.
         e.Graphics.Clear(_txtCouleur.BackColor)
 
-        Dim L As New SolidBrush(_Couleur)
-        e.Graphics.FillRectangle(L, _RectCouleur)
+        Dim Pinceau As New SolidBrush(_Couleur)
+        e.Graphics.FillRectangle(Pinceau, _RectCouleur)
         e.Graphics.DrawRectangle(Pens.Black, _RectCouleur)
-        L.Dispose()
+        Pinceau.Dispose()
         MyBase.OnPaint(e)
     End Sub
 

@@ -162,7 +162,7 @@ Public Class ComboBox : Inherits System.Windows.Forms.ComboBox
         Dim rect As Rectangle
         Dim EItem As ImageItem
         Dim B As SolidBrush = Nothing
-        Dim W As Integer
+        Dim LargeurImage As Integer
         Dim SF As StringFormat = Nothing
 
         e.DrawBackground()
@@ -175,15 +175,15 @@ Public Class ComboBox : Inherits System.Windows.Forms.ComboBox
                 If _ImageList IsNot Nothing AndAlso EItem.IndexImage <> -1 Then
                     ' The image is centred vertically and indented by Retrait. With a 20-pixel
                     ' item and 16-pixel images, it is drawn 2 pixels down.
-                    _ImageList.Draw(e.Graphics, e.Bounds.Left + EItem.Retrait, CInt(e.Bounds.Top + CInt((e.Bounds.Height - _ImageList.ImageSize.Height) / 2)), EItem.IndexImage)
-                    W = _ImageList.ImageSize.Width
+                    _ImageList.Draw(e.Graphics, e.Bounds.Left + EItem.Retrait, e.Bounds.Top + CInt((e.Bounds.Height - _ImageList.ImageSize.Height) / 2), EItem.IndexImage)
+                    LargeurImage = _ImageList.ImageSize.Width
                 Else
-                    W = 0
+                    LargeurImage = 0
                 End If
                 ' Text starts after the indent and the image. For example, Retrait 10 with
                 ' 16-pixel images puts the text at Left + 26. Without an image, only the indent
                 ' applies.
-                rect = New Rectangle(e.Bounds.Left + W + EItem.Retrait, e.Bounds.Top, e.Bounds.Width - W - EItem.Retrait, e.Bounds.Height)
+                rect = New Rectangle(e.Bounds.Left + LargeurImage + EItem.Retrait, e.Bounds.Top, e.Bounds.Width - LargeurImage - EItem.Retrait, e.Bounds.Height)
                 If _UtiliserGdi Then
                     Dim tff As TextFormatFlags = TextFormatFlags.VerticalCenter Or TextFormatFlags.EndEllipsis Or TextFormatFlags.SingleLine
                     TextRenderer.DrawText(e.Graphics, EItem.Valeur, e.Font, rect, e.ForeColor, tff)

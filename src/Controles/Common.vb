@@ -131,7 +131,7 @@ Namespace Controles
             Me._LectureSeule = False
             Me._ClicBouton = False
 
-            AddHandler Me.Controls(1).MouseMove, AddressOf MouseMoveControl2
+            AddHandler Me.Controls(1).MouseMove, AddressOf MouseMoveZoneTexte
 
         End Sub
 
@@ -269,7 +269,7 @@ Namespace Controles
             ' UpDownBase is not called: it would step the field again through UpButton/DownButton.
         End Sub
 
-        Private Sub MouseMoveControl2(ByVal sender As Object, ByVal e As MouseEventArgs)
+        Private Sub MouseMoveZoneTexte(ByVal sender As Object, ByVal e As MouseEventArgs)
             If Control.MouseButtons <> MouseButtons.None Then
                 Me.SelectionnerChamps()
                 API.HideCaret(Me.Controls(1).Handle)
@@ -627,7 +627,7 @@ Namespace Controles
         ''' <remarks></remarks>
         Protected Overrides Sub OnPaint(ByVal e As PaintEventArgs)
 
-            Dim CinceauDegrade As LinearGradientBrush = Nothing
+            Dim PinceauDegrade As LinearGradientBrush = Nothing
             Dim Pinceau As SolidBrush = Nothing
             Dim RectangleImage As Rectangle, RectangleTexte As Rectangle
             Dim TailleTexteFinal As SizeF
@@ -648,8 +648,8 @@ Namespace Controles
                 If Me._AppliquerDegrade Then
                     ' The gradient and the layout below always span the whole control, even when
                     ' only part of it is repainted.
-                    CinceauDegrade = New LinearGradientBrush(Me.ClientRectangle, Me._Couleur1, Me._Couleur2, Me._Degrade)
-                    e.Graphics.FillRectangle(CinceauDegrade, Me.ClientRectangle)
+                    PinceauDegrade = New LinearGradientBrush(Me.ClientRectangle, Me._Couleur1, Me._Couleur2, Me._Degrade)
+                    e.Graphics.FillRectangle(PinceauDegrade, Me.ClientRectangle)
                 End If
 
                 ' Définir les zones d'affichage d'image et du texte
@@ -859,8 +859,8 @@ Namespace Controles
             Catch Ex As Exception
                 Exit Sub
             Finally
-                If (CinceauDegrade IsNot Nothing) Then
-                    CinceauDegrade.Dispose()
+                If (PinceauDegrade IsNot Nothing) Then
+                    PinceauDegrade.Dispose()
                 End If
                 If (Pinceau IsNot Nothing) Then
                     Pinceau.Dispose()
@@ -882,19 +882,19 @@ Namespace Controles
 
             If (Me.Image IsNot Nothing) Then
 
-                Dim ClienWidthAjuste As Integer
-                Dim ClienHeightAjuste As Integer
+                Dim ClientWidthAjuste As Integer
+                Dim ClientHeightAjuste As Integer
 
-                ClienWidthAjuste = Me.ClientRectangle.Width
-                ClienHeightAjuste = Me.ClientRectangle.Height - (MARGE_IMAGE * 2)
+                ClientWidthAjuste = Me.ClientRectangle.Width
+                ClientHeightAjuste = Me.ClientRectangle.Height - (MARGE_IMAGE * 2)
 
                 ' Faire en sorte que la zone d'affichage de l'image soit toujours carrée.
-                If (ClienWidthAjuste > Me.Image.Width) AndAlso (ClienHeightAjuste > Me.Image.Height) Then
-                    RectangleImage = New Rectangle(Me.ClientRectangle.X, (Me.ClientRectangle.Height - ClienHeightAjuste) \ 2, Me.Image.Width, Me.Image.Height)
-                ElseIf (ClienWidthAjuste > ClienHeightAjuste) Then
-                    RectangleImage = New Rectangle(Me.ClientRectangle.X, MARGE_IMAGE, ClienHeightAjuste, ClienHeightAjuste)
+                If (ClientWidthAjuste > Me.Image.Width) AndAlso (ClientHeightAjuste > Me.Image.Height) Then
+                    RectangleImage = New Rectangle(Me.ClientRectangle.X, (Me.ClientRectangle.Height - ClientHeightAjuste) \ 2, Me.Image.Width, Me.Image.Height)
+                ElseIf (ClientWidthAjuste > ClientHeightAjuste) Then
+                    RectangleImage = New Rectangle(Me.ClientRectangle.X, MARGE_IMAGE, ClientHeightAjuste, ClientHeightAjuste)
                 Else
-                    RectangleImage = New Rectangle(Me.ClientRectangle.X, (Me.ClientRectangle.Height - ClienWidthAjuste) \ 2, ClienWidthAjuste, ClienWidthAjuste)
+                    RectangleImage = New Rectangle(Me.ClientRectangle.X, (Me.ClientRectangle.Height - ClientWidthAjuste) \ 2, ClientWidthAjuste, ClientWidthAjuste)
                 End If
 
                 ' Calculer le rectangle de texte (toujours si le texte est aligné sur le bord opposé).

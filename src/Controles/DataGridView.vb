@@ -132,7 +132,7 @@ Public Class DataGridView
         End Sub
 
         Public Sub New(ByVal Nom As String)
-            Me.new()
+            Me.New()
             Me.Nom = Nom
         End Sub
 

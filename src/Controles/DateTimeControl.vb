@@ -122,7 +122,7 @@ Namespace Controles
 			' the shadowing setter ignores assignments.
 			MyBase.InterceptArrowKeys = False
 			Controls(1).Cursor = Cursors.Default
-			AddHandler Controls(1).MouseMove, AddressOf MouseMoveControl2
+			AddHandler Controls(1).MouseMove, AddressOf MouseMoveZoneTexte
 
 			_Valeur = Date.MinValue
 			_Index = 0
@@ -137,7 +137,7 @@ Namespace Controles
 			_FormatChamps.Clear()
 
 			For i = 0 To _Format.Length - 1
-				Dim EndLine As Boolean = False
+				Dim FinChamp As Boolean = False
 
 				' A character after a backslash neither counts nor ends the run. The backslash
 				' itself ends any run in progress.
@@ -152,13 +152,13 @@ Namespace Controles
 							IndiceDebut = i
 						End If
 					Else
-						EndLine = True
+						FinChamp = True
 					End If
 				End If
 
 				' The last character flushes the open run. For the default format this gives
 				' d(0,2), M(5,2), y(10,4).
-				If EndLine OrElse i = _Format.Length - 1 Then
+				If FinChamp OrElse i = _Format.Length - 1 Then
 					If IndiceDebut <> -1 Then _FormatChamps.Add(New FormatChamps(Format, IndiceDebut, Taille))
 					IndiceDebut = -1
 					Taille = 0
@@ -312,7 +312,7 @@ Namespace Controles
 			HideCaret(Controls(1).Handle)
 			' UpDownBase is not called: it would step the field again through UpButton/DownButton.
 		End Sub
-		Private Sub MouseMoveControl2(sender As Object, e As MouseEventArgs)
+		Private Sub MouseMoveZoneTexte(sender As Object, e As MouseEventArgs)
 			If MouseButtons <> MouseButtons.None Then
 				SelectionnerChamps()
 				HideCaret(Controls(1).Handle)

@@ -93,10 +93,10 @@ Namespace Controles
 			' The size check keeps the gradient brush from being built on a degenerate rectangle.
 			If _UtiliserDegrade AndAlso Width > 1 AndAlso Height > 1 Then
 				Dim Rectangle As New Rectangle(0, 0, Width, Height)
-				Dim SolidBrush As New LinearGradientBrush(Rectangle, _Couleur1, _Couleur2, _Degrade)
+				Dim PinceauDegrade As New LinearGradientBrush(Rectangle, _Couleur1, _Couleur2, _Degrade)
 
-				pevent.Graphics.FillRectangle(SolidBrush, Rectangle)
-				SolidBrush.Dispose()
+				pevent.Graphics.FillRectangle(PinceauDegrade, Rectangle)
+				PinceauDegrade.Dispose()
 			Else
 				' The base background painting is skipped in both branches, so BackgroundImage is
 				' never drawn.

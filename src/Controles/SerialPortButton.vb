@@ -30,7 +30,7 @@ Public Class SerialPortButton
     ''' Starting from Date.MinValue, the first change always passes. A change within 30 ms of the
     ''' last accepted one is dropped, not queued: accepted at 0 ms, change at 20 ms lost.
     ''' </summary>
-    Private WriteOnly Property Bouton As [Boolean]
+    Private WriteOnly Property Bouton As Boolean
         Set
             '30 millisecondes d'anti-rebond sur l'état du bouton poussoir
             Dim Dte As Date = DateTime.Now
@@ -96,7 +96,7 @@ Public Class SerialPortButton
     ''' <summary>
     ''' PinChanged arrives on a worker thread, so button events reach handlers off the UI thread.
     ''' </summary>
-    Private Sub BoutonPoussoirRS232_PinChanged(sender As Object, e As SerialPinChangedEventArgs) Handles Me.PinChanged
+    Private Sub SerialPortButton_PinChanged(sender As Object, e As SerialPinChangedEventArgs) Handles Me.PinChanged
         Select Case _Mode
             Case EnumMode.DTR_DSR
                 If e.EventType = SerialPinChange.DsrChanged Then Bouton = DsrHolding
