@@ -217,13 +217,13 @@ Namespace Connexion
 
             Do
                 Dim Resultat As IAsyncResult
-                Dim ResultTemp As Boolean
+                Dim ConnexionAboutie As Boolean
 
                 Try
                     ' Création instance socket TCP
                     _NombreEssais += 1
                     Resultat = Nothing
-                    ResultTemp = False
+                    ConnexionAboutie = False
                     SyncLock (_SyncObjet)
                         If Not _FermetureEnCours Then
                             _TcpClient = New System.Net.Sockets.TcpClient
@@ -236,9 +236,9 @@ Namespace Connexion
 
                     ' Attente connexion
                     If Resultat IsNot Nothing Then
-                        ' A timeout leaves ResultTemp False, so the attempt counts as failed and
+                        ' A timeout leaves ConnexionAboutie False, so the attempt counts as failed and
                         ' the loop retries.
-                        ResultTemp = Resultat.AsyncWaitHandle.WaitOne(2000)
+                        ConnexionAboutie = Resultat.AsyncWaitHandle.WaitOne(2000)
                     End If
 
                     ' Test connexion
@@ -246,7 +246,7 @@ Namespace Connexion
                         ' Check the closing flag again under the lock, because FermerConnexion may
                         ' have run during the wait and released the client; EndConnect runs only
                         ' while this attempt still owns it.
-                        If ResultTemp AndAlso Not _FermetureEnCours AndAlso _TcpClient IsNot Nothing Then
+                        If ConnexionAboutie AndAlso Not _FermetureEnCours AndAlso _TcpClient IsNot Nothing Then
                             _TcpClient.EndConnect(Resultat)
                             Connecte = True
 

@@ -323,8 +323,8 @@ Namespace Connexion
         Private Sub BeginReadCallBack(ByVal ar As IAsyncResult)
             Dim Client As Client = CType(ar.AsyncState, Client)
             Dim NombreOctetsLus As Integer
-            Dim TailleBuffer As Integer
-            Dim OctetsSupprimes As Boolean = False
+            Dim NombreOctetsBuffer As Integer
+            Dim Deconnecter As Boolean = False
             Dim DonneesRecues As Boolean = False
 
             Try
@@ -350,12 +350,12 @@ Namespace Connexion
                             Client.InfoClient.DateHeureReception = Date.Now
 
                             'Nettoyage buffer si capacité dépassée
-                            TailleBuffer = Client.Buffer.Count
+                            NombreOctetsBuffer = Client.Buffer.Count
                             ' Only the newest bytes are kept. With TailleBuffer 8192 and 9000
                             ' bytes held, the first 808 are removed.
-                            If TailleBuffer > _TailleBuffer Then
-                                LogInfo(TraceLevel.Warning, "Capacité maximale buffer client : " & Client.InfoClient.IpDistanteEndPoint.ToString() & " (" & TailleBuffer & " Octets)")
-                                SupprimerBufferClient(Client, TailleBuffer - _TailleBuffer)
+                            If NombreOctetsBuffer > _TailleBuffer Then
+                                LogInfo(TraceLevel.Warning, "Capacité maximale buffer client : " & Client.InfoClient.IpDistanteEndPoint.ToString() & " (" & NombreOctetsBuffer & " Octets)")
+                                SupprimerBufferClient(Client, NombreOctetsBuffer - _TailleBuffer)
                             End If
 
                         Else
@@ -364,7 +364,7 @@ Namespace Connexion
                         End If
                     Else
                         'Si aucun octets, c'est que la connexion a été fermée
-                        OctetsSupprimes = True
+                        Deconnecter = True
                     End If
                 End SyncLock
 
@@ -372,12 +372,12 @@ Namespace Connexion
                 If DonneesRecues Then RaiseEvent DonneesRecues(Me, New IpEventArgs(Client.InfoClient.IpDistanteEndPoint))
 
             Catch ex As Exception
-                OctetsSupprimes = True
+                Deconnecter = True
                 TraceApp.Ecrire(TraceLevel.Info, ex)
 
             Finally
                 'Lancer la nouvelle lecture asynchrone sur le client sauf si le client a été supprimé
-                If Not OctetsSupprimes Then
+                If Not Deconnecter Then
                     ' DemarrerLectureAsynchrone ignores Nothing, which ends the read loop of a
                     ' dropped client.
                     DemarrerLectureAsynchrone(Client)
