@@ -182,19 +182,19 @@ Public Class GPS
     Public Shared Function DistanceHaversine(ByVal Coordonnee1 As CoordonneeLatLon, ByVal Coordonnee2 As CoordonneeLatLon) As Double
         Dim dLat1 As Double
         Dim dLat2 As Double
-        Dim dLon As Double
+        Dim dLat As Double
         Dim a As Double
 
         dLat1 = ConvertirEnRadian(Coordonnee1.Latitude)
         dLat2 = ConvertirEnRadian(Coordonnee2.Latitude)
-        ' dLon holds half the latitude difference and dLon2 half the longitude difference. Both
+        ' dLat holds half the latitude difference and dLon half the longitude difference. Both
         ' values are in radians.
-        dLon = ConvertirEnRadian(Coordonnee2.Latitude - Coordonnee1.Latitude) / 2.0
-        Dim dLon2 As Double = ConvertirEnRadian(Coordonnee2.Longitude - Coordonnee1.Longitude) / 2.0
+        dLat = ConvertirEnRadian(Coordonnee2.Latitude - Coordonnee1.Latitude) / 2.0
+        Dim dLon As Double = ConvertirEnRadian(Coordonnee2.Longitude - Coordonnee1.Longitude) / 2.0
 
         ' The Atan2 form stays accurate for both very small and near-antipodal separations. Points
         ' 1° of latitude apart give 6378137 × π/180 ≈ 111319 m.
-        a = (Sin(dLon) * Sin(dLon)) + (Cos(dLat1) * Cos(dLat2) * Sin(dLon2) * Sin(dLon2))
+        a = (Sin(dLat) * Sin(dLat)) + (Cos(dLat1) * Cos(dLat2) * Sin(dLon) * Sin(dLon))
 
         Return (RAYON_SEMI_MAJOR * 2.0 * Atan2(Sqrt(a), Sqrt(1.0 - a)))
     End Function
@@ -277,7 +277,7 @@ Public Class GPS
     Public Shared Function PointMilieu(ByVal Coordonnee1 As CoordonneeLatLon, ByVal Coordonnee2 As CoordonneeLatLon) As CoordonneeLatLon
         Dim dLon As Double
         Dim bx As Double
-        Dim ByValb As Double
+        Dim by As Double
         Dim Lat_Moyen As Double
         Dim Long_Moyen As Double
         Dim dLat1 As Double
@@ -292,12 +292,12 @@ Public Class GPS
         dLon2 = ConvertirEnRadian(Coordonnee2.Longitude)
         dLon = ConvertirEnRadian(Coordonnee2.Longitude - Coordonnee1.Longitude)
 
-        ' bx and ByValb are the components of the second point's direction, rotated into the first
+        ' bx and by are the components of the second point's direction, rotated into the first
         ' point's meridian.
         bx = Cos(dLat2) * Cos(dLon)
-        ByValb = Cos(dLat2) * Sin(dLon)
-        Lat_Moyen = Atan2(Sin(dLat1) + Sin(dLat2), Sqrt(((Cos(dLat1) + bx) * (Cos(dLat1) + bx)) + (ByValb * ByValb)))
-        Long_Moyen = dLon1 + Atan2(ByValb, Cos(dLat1) + bx)
+        by = Cos(dLat2) * Sin(dLon)
+        Lat_Moyen = Atan2(Sin(dLat1) + Sin(dLat2), Sqrt(((Cos(dLat1) + bx) * (Cos(dLat1) + bx)) + (by * by)))
+        Long_Moyen = dLon1 + Atan2(by, Cos(dLat1) + bx)
 
         ' Brings the longitude into [-180, 180): 190 becomes (730 Mod 360) - 180 = -170.
         Return (New CoordonneeLatLon(ConvertirEnDegres(Lat_Moyen), (ConvertirEnDegres(Long_Moyen) + 540.0) Mod 360.0 - 180.0))
@@ -309,10 +309,10 @@ Public Class GPS
         Dim dLon1 As Double
         Dim dLat2 As Double
         Dim dLon2 As Double
-        Dim Lat_Moyen As Double
-        Dim Long_Moyen As Double
-        Dim aDouble As Double
-        Dim sin_aDouble As Double
+        Dim Lat As Double
+        Dim Lon As Double
+        Dim DistanceAngulaire As Double
+        Dim SinDistanceAngulaire As Double
         Dim A As Double
         Dim B As Double
         Dim x As Double
@@ -325,36 +325,36 @@ Public Class GPS
         dLat2 = ConvertirEnRadian(Coordonnee2.Latitude)
         dLon2 = ConvertirEnRadian(Coordonnee2.Longitude)
 
-        Dim mx As Double = Sin(dLat1)
-        Dim nx As Double = Cos(dLat1)
+        Dim SinLat1 As Double = Sin(dLat1)
+        Dim CosLat1 As Double = Cos(dLat1)
 
-        Dim my As Double = Sin(dLon1)
-        Dim ny As Double = Cos(dLon1)
+        Dim SinLon1 As Double = Sin(dLon1)
+        Dim CosLon1 As Double = Cos(dLon1)
 
-        Dim p As Double = Sin(dLat2)
-        Dim q As Double = Cos(dLat2)
+        Dim SinLat2 As Double = Sin(dLat2)
+        Dim CosLat2 As Double = Cos(dLat2)
 
-        Dim t As Double = Sin(dLon2)
-        Dim u As Double = Cos(dLon2)
+        Dim SinLon2 As Double = Sin(dLon2)
+        Dim CosLon2 As Double = Cos(dLon2)
 
         ' Angular distance in radians. It must not be 0 or π, because identical or antipodal
-        ' points make sin_aDouble zero and A and B divide by it.
-        aDouble = DistanceHaversine(Coordonnee1, Coordonnee2) / RAYON_SEMI_MAJOR
-        sin_aDouble = Sin(aDouble)
+        ' points make SinDistanceAngulaire zero and A and B divide by it.
+        DistanceAngulaire = DistanceHaversine(Coordonnee1, Coordonnee2) / RAYON_SEMI_MAJOR
+        SinDistanceAngulaire = Sin(DistanceAngulaire)
 
         ' Fraction 0 gives the first point and 1 the second. A and B weight the two unit vectors
         ' along the great circle.
-        A = Sin((1.0 - Fraction) * aDouble) / sin_aDouble
-        B = Sin(Fraction * aDouble) / sin_aDouble
+        A = Sin((1.0 - Fraction) * DistanceAngulaire) / SinDistanceAngulaire
+        B = Sin(Fraction * DistanceAngulaire) / SinDistanceAngulaire
 
-        x = A * nx * ny + B * q * u
-        y = A * nx * my + B * q * t
-        z = A * mx + B * p
+        x = A * CosLat1 * CosLon1 + B * CosLat2 * CosLon2
+        y = A * CosLat1 * SinLon1 + B * CosLat2 * SinLon2
+        z = A * SinLat1 + B * SinLat2
 
-        Lat_Moyen = Atan2(z, Sqrt(x * x + y * y))
-        Long_Moyen = Atan2(y, x)
+        Lat = Atan2(z, Sqrt(x * x + y * y))
+        Lon = Atan2(y, x)
 
-        Return (New CoordonneeLatLon(ConvertirEnDegres(Lat_Moyen), (ConvertirEnDegres(Long_Moyen) + 540.0) Mod 360.0 - 180.0))
+        Return (New CoordonneeLatLon(ConvertirEnDegres(Lat), (ConvertirEnDegres(Lon) + 540.0) Mod 360.0 - 180.0))
     End Function
 
     ' Point d'intermédiaire Loxodromique
@@ -366,9 +366,9 @@ Public Class GPS
         Dim dLon As Double
         Dim Lat_Moyen As Double
         Dim Long_Moyen As Double
-        Dim i As Double
-        Dim ii As Double
-        Dim iii As Double
+        Dim Tan1 As Double
+        Dim Tan2 As Double
+        Dim TanMoyen As Double
 
         'Conversion des degrés en radians
         dLat1 = ConvertirEnRadian(Coordonnee1.Latitude)
@@ -383,13 +383,13 @@ Public Class GPS
         End If
         Lat_Moyen = (dLat1 + dLat2) / 2
 
-        i = Tan(PI / 4.0 + dLat1 / 2.0)
-        ii = Tan(PI / 4.0 + dLat2 / 2.0)
-        iii = Tan(PI / 4.0 + Lat_Moyen / 2.0)
-        If ii = i Then
+        Tan1 = Tan(PI / 4.0 + dLat1 / 2.0)
+        Tan2 = Tan(PI / 4.0 + dLat2 / 2.0)
+        TanMoyen = Tan(PI / 4.0 + Lat_Moyen / 2.0)
+        If Tan2 = Tan1 Then
             Long_Moyen = dLon1 + dLon / 2.0
         Else
-            Long_Moyen = (dLon * Log(iii) + dLon1 * Log(ii) - dLon2 * Log(i)) / Log(ii / i)
+            Long_Moyen = (dLon * Log(TanMoyen) + dLon1 * Log(Tan2) - dLon2 * Log(Tan1)) / Log(Tan2 / Tan1)
         End If
 
         Return (New CoordonneeLatLon(ConvertirEnDegres(Lat_Moyen), (ConvertirEnDegres(Long_Moyen) + 540.0) Mod 360.0 - 180.0))
@@ -431,8 +431,8 @@ Public Class GPS
         Dim dLon1 As Double
         Dim Lat As Double
         Dim Lon As Double
-        Dim Lat_Moyen As Double
-        Dim Long_Moyen As Double
+        Dim DeltaPsi As Double
+        Dim DeltaLon As Double
         Dim DeltaSigma As Double
         Dim Azimut As Double
         Dim DeltaPhi As Double
@@ -452,18 +452,18 @@ Public Class GPS
             If Lat > 0 Then Lat = PI - Lat Else Lat = -PI - Lat
         End If
 
-        Lat_Moyen = Log(Tan(Lat / 2.0 + PI / 4.0) / Tan(dLat1 / 2.0 + PI / 4.0))
+        DeltaPsi = Log(Tan(Lat / 2.0 + PI / 4.0) / Tan(dLat1 / 2.0 + PI / 4.0))
 
         ' On an east-west course the ratio is 0/0, so the cosine of the starting latitude is used
         ' instead.
-        If Abs(Lat_Moyen) > 10.0 ^ -11 Then
-            DeltaGamma = DeltaPhi / Lat_Moyen
+        If Abs(DeltaPsi) > 10.0 ^ -11 Then
+            DeltaGamma = DeltaPhi / DeltaPsi
         Else
             DeltaGamma = Cos(dLat1)
         End If
 
-        Long_Moyen = DeltaSigma * Sin(Azimut) / DeltaGamma
-        Lon = dLon1 + Long_Moyen
+        DeltaLon = DeltaSigma * Sin(Azimut) / DeltaGamma
+        Lon = dLon1 + DeltaLon
 
         Return (New CoordonneeLatLon(ConvertirEnDegres(Lat), ConvertirEnDegres(Lon)))
     End Function
@@ -494,42 +494,39 @@ Public Class GPS
     Public Shared Function AngleLoxodromique(ByVal Coordonnee1 As CoordonneeLatLon, ByVal Coordonnee2 As CoordonneeLatLon) As Double
         Dim dLat1 As Double
         Dim dLat2 As Double
-        Dim dLon As Double
         Dim PhiIntermediaire As Double
 
         dLat1 = ConvertirEnRadian(Coordonnee1.Latitude)
         dLat2 = ConvertirEnRadian(Coordonnee2.Latitude)
-        dLon = ConvertirEnRadian(Coordonnee2.Latitude - Coordonnee1.Latitude)
-        Dim dLon2 As Double = ConvertirEnRadian(Coordonnee2.Longitude - Coordonnee1.Longitude)
+        Dim dLon As Double = ConvertirEnRadian(Coordonnee2.Longitude - Coordonnee1.Longitude)
 
         ' Takes the shorter way round the antimeridian, so the bearing follows the shorter rhumb
         ' line.
-        If Abs(dLon2) > PI Then
-            If dLon2 > 0 Then
-                dLon2 = -(2.0 * PI - dLon2)
+        If Abs(dLon) > PI Then
+            If dLon > 0 Then
+                dLon = -(2.0 * PI - dLon)
             Else
-                dLon2 = (2.0 * PI + dLon2)
+                dLon = (2.0 * PI + dLon)
             End If
         End If
 
         PhiIntermediaire = Log(Tan((dLat2 / 2.0) + (PI / 4.0)) / Tan((dLat1 / 2.0) + (PI / 4.0)))
 
-        Return ((ConvertirEnDegres(Atan2(dLon2, PhiIntermediaire)) + 360.0) Mod 360.0)
+        Return ((ConvertirEnDegres(Atan2(dLon, PhiIntermediaire)) + 360.0) Mod 360.0)
     End Function
 #End Region
 
 #Region " Projection "
     ' Projection Sphérique Mercator
     Public Shared Function CoordonneesSphereMercator(ByVal Coordonnee As CoordonneeXY) As CoordonneeLatLon
-        Dim x As Double
-        Dim y As Double
+        Dim Lat As Double
+        Dim Lon As Double
 
-        ' Here x receives the latitude and y the longitude. The latitude comes from the inverse
-        ' Gudermannian of Y / radius.
-        x = ConvertirEnDegres((2.0 * Atan(Exp(Coordonnee.Y / RAYON_SEMI_MAJOR))) - PI_2)
-        y = ConvertirEnDegres(Coordonnee.X / RAYON_SEMI_MAJOR)
+        ' The latitude comes from the inverse Gudermannian of Y / radius.
+        Lat = ConvertirEnDegres((2.0 * Atan(Exp(Coordonnee.Y / RAYON_SEMI_MAJOR))) - PI_2)
+        Lon = ConvertirEnDegres(Coordonnee.X / RAYON_SEMI_MAJOR)
 
-        Return (New CoordonneeLatLon(x, y))
+        Return (New CoordonneeLatLon(Lat, Lon))
     End Function
 
     Public Shared Function CoordonneesSphereMercator(ByVal Coordonnee As CoordonneeLatLon) As CoordonneeXY
@@ -546,8 +543,8 @@ Public Class GPS
 
     ' Projection Elliptique Mercator
     Public Shared Function CoordonneesEllipseMercator(ByVal Coordonnee As CoordonneeXY) As CoordonneeLatLon
-        Dim x As Double
-        Dim y As Double
+        Dim Lat As Double
+        Dim Lon As Double
         Dim i As Integer
         Dim dPhi As Double
         Dim Con As Double
@@ -568,11 +565,11 @@ Public Class GPS
             i += 1
         End While
 
-        x = ConvertirEnDegres(PhiActuel)
+        Lat = ConvertirEnDegres(PhiActuel)
         ' Converting before dividing gives the same value, since the conversion is a linear scale.
-        y = ConvertirEnDegres(Coordonnee.X) / RAYON_SEMI_MAJOR
+        Lon = ConvertirEnDegres(Coordonnee.X) / RAYON_SEMI_MAJOR
 
-        Return (New CoordonneeLatLon(x, y))
+        Return (New CoordonneeLatLon(Lat, Lon))
     End Function
 
     Public Shared Function CoordonneesEllipseMercator(ByVal Coordonnee As CoordonneeLatLon) As CoordonneeXY
