@@ -36,7 +36,7 @@ Public Class CRC
     Public Overloads Shared Function CalculerCrc(ByVal Octets() As Byte, ByVal Polynome As UInt32, ByVal Initialisation As UInt32, Optional ByVal IndexDebut As Integer = -1, Optional ByVal IndexFin As Integer = -1) As UInt32
 
         Dim Index As Integer
-        Dim Index2 As Integer
+        Dim IndexBit As Integer
         Dim Decalage As Integer
         Dim MSB As UInt32
         Dim Masque As UInt32
@@ -87,7 +87,7 @@ Public Class CRC
             Crc = Crc Xor (Value << Decalage)
 
             'Pour chaque bit de l'octet
-            For Index2 = 0 To 7
+            For IndexBit = 0 To 7
 
                 'Si le MSB = 1
                 If (Crc And MSB) Then
@@ -141,7 +141,7 @@ Public Class CRC
     Public Overloads Shared Function CalculerCrcInverser(ByVal Octets() As Byte, ByVal Polynome As UInt32, ByVal Initialisation As UInt32, Optional ByVal IndexDebut As Integer = -1, Optional ByVal IndexFin As Integer = -1) As UInt32
 
         Dim Index As Integer
-        Dim Index2 As Integer
+        Dim IndexBit As Integer
         Dim Masque As UInt32
         Dim Crc As UInt32
 
@@ -174,7 +174,7 @@ Public Class CRC
             Crc = Crc Xor Octets(Index)
 
             'Pour chaque bit de l'octet
-            For Index2 = 0 To 7
+            For IndexBit = 0 To 7
 
                 'Si le LSB = 1
                 If (Crc And &H1) Then

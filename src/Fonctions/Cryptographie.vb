@@ -79,7 +79,7 @@ Public Class Cryptographie
         ' Padding only removes bytes, so the plaintext is never longer than the ciphertext and a
         ' buffer of that size is large enough.
         Dim Octets() As Byte
-        Dim Lenght As Integer
+        Dim Longueur As Integer
 
         Try
 
@@ -101,12 +101,12 @@ Public Class Cryptographie
             ReDim Octets(OctetsCrypt.Length - 1)
 
             'Lire les octets d'une longueur inconnue
-            Lenght = Crypto.Read(Octets, 0, Octets.Length)
+            Longueur = Crypto.Read(Octets, 0, Octets.Length)
 
             'Vérification
-            If Lenght <> Octets.Length Then
+            If Longueur <> Octets.Length Then
                 'Redimensionnement
-                ReDim Preserve Octets(Lenght - 1)
+                ReDim Preserve Octets(Longueur - 1)
             End If
 
         Finally

@@ -42,20 +42,20 @@ Public Class Ecran
     Public Shared Sub FormInterieurEcran(ByVal Ecran As System.Windows.Forms.Screen, ByVal frm As System.Windows.Forms.Form)
 
         Dim BoundsOriginal As Rectangle = frm.Bounds
-        Dim Diviseur As Boolean = False
+        Dim Deplace As Boolean = False
 
         ' Left and top are clamped first, and the right and bottom tests can then shift the form
         ' back. A form wider or taller than the working area ends with its right or bottom edge
         ' aligned and its left or top edge outside. The size is never changed.
-        If BoundsOriginal.X < Ecran.WorkingArea.X Then BoundsOriginal.X = Ecran.WorkingArea.X : Diviseur = True
-        If BoundsOriginal.Y < Ecran.WorkingArea.Y Then BoundsOriginal.Y = Ecran.WorkingArea.Y : Diviseur = True
+        If BoundsOriginal.X < Ecran.WorkingArea.X Then BoundsOriginal.X = Ecran.WorkingArea.X : Deplace = True
+        If BoundsOriginal.Y < Ecran.WorkingArea.Y Then BoundsOriginal.Y = Ecran.WorkingArea.Y : Deplace = True
         ' Example: with a working area from 0 to 1920 and a form at X 1800 with width 400, Right
         ' is 2200, so X becomes 1800 - 280 = 1520.
-        If BoundsOriginal.Right > Ecran.WorkingArea.Right Then BoundsOriginal.X = BoundsOriginal.X - (BoundsOriginal.Right - Ecran.WorkingArea.Right) : Diviseur = True
-        If BoundsOriginal.Bottom > Ecran.WorkingArea.Bottom Then BoundsOriginal.Y = BoundsOriginal.Y - (BoundsOriginal.Bottom - Ecran.WorkingArea.Bottom) : Diviseur = True
+        If BoundsOriginal.Right > Ecran.WorkingArea.Right Then BoundsOriginal.X = BoundsOriginal.X - (BoundsOriginal.Right - Ecran.WorkingArea.Right) : Deplace = True
+        If BoundsOriginal.Bottom > Ecran.WorkingArea.Bottom Then BoundsOriginal.Y = BoundsOriginal.Y - (BoundsOriginal.Bottom - Ecran.WorkingArea.Bottom) : Deplace = True
 
         ' Bounds are written back only when a side was moved.
-        If Diviseur Then frm.Bounds = BoundsOriginal
+        If Deplace Then frm.Bounds = BoundsOriginal
 
     End Sub
 

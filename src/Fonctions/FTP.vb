@@ -217,7 +217,7 @@ Public Class FTP
     Dim x As Integer, OctetsLus As Integer
     Dim OctetsTotal As Long = 0, OctetsTransferes As Long = 0
     Dim DateDernierMAJProgression As DateTime = DateTime.MinValue
-    Dim PourcentageEnvoi As Integer = 0, PourcentageEnvoiPourcentage As Integer = 0
+    Dim PourcentageEnvoi As Integer = 0, DernierPourcentageEnvoi As Integer = 0
     Dim sbReponseServeur As New StringBuilder()
     Dim lisRepertoires As New HashSet(Of String)
     Dim ListeFichiers As New List(Of FtpInfoFichier)
@@ -275,10 +275,10 @@ Public Class FTP
             ' The percentage covers all files, not just the current one: 1024 of 4096 bytes gives
             ' 25.
             PourcentageEnvoi = CInt(OctetsTransferes / OctetsTotal * 100)
-            If (PourcentageEnvoi <> PourcentageEnvoiPourcentage) Then
+            If (PourcentageEnvoi <> DernierPourcentageEnvoi) Then
               If (DateTime.Now.Subtract(DateDernierMAJProgression).TotalMilliseconds >= 500) Then
                 DateDernierMAJProgression = DateTime.Now
-                PourcentageEnvoiPourcentage = PourcentageEnvoi
+                DernierPourcentageEnvoi = PourcentageEnvoi
                 RaiseEvent Progression(PourcentageEnvoi)
               End If
             End If
@@ -346,12 +346,12 @@ Public Class FTP
     Dim StreamSource As Stream
     Dim fsDestination As FileStream = Nothing
     Dim Buffer() As Byte = New Byte(TAILLE_BUFFER - 1) {}
-    Dim x As Integer, LongueurFichier As Integer
+    Dim x As Integer, IndexFichier As Integer
     Dim OctetsLus As Integer = 0
     Dim OctetsTotal As Long = 0
     Dim OctetsTransferes As Long = 0
     Dim DateDernierMAJProgression As DateTime = DateTime.MinValue
-    Dim PourcentageTelechargement As Integer = 0, PourcentageTelechargementPourcentage As Integer = 0
+    Dim PourcentageTelechargement As Integer = 0, DernierPourcentageTelechargement As Integer = 0
     Dim sbReponseServeur As New StringBuilder()
     Dim lisRepertoires As New HashSet(Of String)
     Dim ListeFichiers As New List(Of FtpInfoFichier)
@@ -370,9 +370,9 @@ Public Class FTP
           ListeFichiers.AddRange(ListerFichiers(lisRepertoires(x), True))
         Next
         For x = 0 To _FichierSource.Length - 1
-          LongueurFichier = RechercheIndexFtpInfoFichier(ListeFichiers, _FichierSource(x))
-          If (LongueurFichier <> -1) Then
-            OctetsTotal += ListeFichiers(LongueurFichier).Taille
+          IndexFichier = RechercheIndexFtpInfoFichier(ListeFichiers, _FichierSource(x))
+          If (IndexFichier <> -1) Then
+            OctetsTotal += ListeFichiers(IndexFichier).Taille
           End If
         Next
       End If
@@ -395,10 +395,10 @@ Public Class FTP
           End If
           If (_AfficherProgression = True AndAlso OctetsTotal <> 0) Then
             PourcentageTelechargement = CInt(OctetsTransferes / OctetsTotal * 100)
-            If (PourcentageTelechargement <> PourcentageTelechargementPourcentage) Then
+            If (PourcentageTelechargement <> DernierPourcentageTelechargement) Then
               If (DateTime.Now.Subtract(DateDernierMAJProgression).TotalMilliseconds >= 500) Then
                 DateDernierMAJProgression = DateTime.Now
-                PourcentageTelechargementPourcentage = PourcentageTelechargement
+                DernierPourcentageTelechargement = PourcentageTelechargement
                 RaiseEvent Progression(PourcentageTelechargement)
               End If
             End If
@@ -508,7 +508,6 @@ Public Class FTP
         End If
         OctetsLus = StreamRetour.Read(Buffer, 0, Buffer.Length)
       Loop
-      Dim CodeRetour As Integer = ftpResponse.StatusCode
       StreamRetour.Close()
       ftpResponse.Close()
     Catch ex As Exception

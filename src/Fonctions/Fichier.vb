@@ -100,14 +100,14 @@ Namespace Fonctions
     Public Shared Function ObtenirNomFichierValide(NomFichier As String) As String
       Dim i As Integer = 0
       Dim listeCaracteresInvalides As Char() = Path.GetInvalidFileNameChars()
-      Dim strFichier2 As New System.Text.StringBuilder(NomFichier)
+      Dim sbFichier As New System.Text.StringBuilder(NomFichier)
       ' Walking backwards keeps Remove from shifting characters that have not been checked yet.
-      For i = strFichier2.Length - 1 To 0 Step -1
-        If (listeCaracteresInvalides.Contains(strFichier2(i))) Then
-          strFichier2.Remove(i, 1)
+      For i = sbFichier.Length - 1 To 0 Step -1
+        If (listeCaracteresInvalides.Contains(sbFichier(i))) Then
+          sbFichier.Remove(i, 1)
         End If
       Next
-      Return strFichier2.ToString
+      Return sbFichier.ToString
     End Function
 
     ''' <summary>

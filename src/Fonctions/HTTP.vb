@@ -221,15 +221,15 @@ Public Class HTTP
       ' Converts the 0.0 to 1.0 ratio to a percentage rounded to the nearest tenth. For example,
       ' 0.456 rounds to 0.5 and gives 50. Math.Round rounds midpoints to even by default, so 0.25
       ' gives 20.
-      Dim VariationSuffisante As Integer
+      Dim Pourcentage As Integer
 
       ' Elimine les décimales inutiles et insignifiantes. Affaiblit la sollicitation avec des déclenchements trop fréquents.
-      VariationSuffisante = CInt(Math.Round(Value, 1) * 100)
+      Pourcentage = CInt(Math.Round(Value, 1) * 100)
 
       ' The event fires only when the tenth changes, so a long transfer raises at most 11 distinct
       ' values instead of one per chunk.
-      If _Progression <> VariationSuffisante Then
-        _Progression = VariationSuffisante
+      If _Progression <> Pourcentage Then
+        _Progression = Pourcentage
         RaiseEvent ProgressionTransfert(Me, New ProgressionEventArgs(_Progression))
       End If
     End Set
@@ -414,7 +414,7 @@ Public Class HTTP
             Position = Position + Ecrire
 
             TailleTotale += Ecrire
-            Me.Progression = CDbl(TailleTotale) / CDbl(_Donnees.Length)
+            Me.Progression = TailleTotale / _Donnees.Length
 
             ' Cancellation is checked only between chunks, so the chunk already written is not
             ' undone.
@@ -435,7 +435,7 @@ Public Class HTTP
             FluxDonneesEnvoyees.Write(Buffer, 0, Ecrire)
 
             TailleTotale += Ecrire
-            Me.Progression = CDbl(TailleTotale) / CDbl(FichierDonnees.Length)
+            Me.Progression = TailleTotale / FichierDonnees.Length
 
             If _AnnulerTransfert = True Then
               Exit Do
@@ -488,7 +488,7 @@ Public Class HTTP
               ' Progress is reported only when the length is known. Otherwise the loop reads to
               ' the end without events.
               If Reponse.ContentLength > 0 Then
-                Me.Progression = CDbl(TailleTotale) / CDbl(Reponse.ContentLength)
+                Me.Progression = TailleTotale / Reponse.ContentLength
               End If
 
               ' Annule le transfert si la méthode appelante en a fait la demande.

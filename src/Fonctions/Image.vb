@@ -122,7 +122,7 @@ Public Class Image
         BitmapTemp = ConvertirBitmap(Convert.FromBase64String(Value))
         If BitmapTemp IsNot Nothing Then
           ' The copy is detached from BitmapTemp, so BitmapTemp can be disposed in Finally.
-          Bitmap = New Bitmap(CType(BitmapTemp, System.Drawing.Image))
+          Bitmap = New Bitmap(BitmapTemp)
         Else
           Bitmap = Nothing
         End If
@@ -194,10 +194,10 @@ Public Class Image
       ' An empty array returns Nothing. A null array throws inside Try and also returns Nothing.
       If Octets.Length <> 0 Then
         Using ImageMemoire As New MemoryStream(Octets)
-          BitmapTemp = New Bitmap(CType(ImageMemoire, Stream))
+          BitmapTemp = New Bitmap(ImageMemoire)
           ' GDI+ needs the source stream for the whole life of a bitmap loaded from it. Copying
           ' into a new Bitmap removes that dependency, so the MemoryStream can be disposed.
-          BitmapClone = New Bitmap(CType(BitmapTemp, System.Drawing.Image))
+          BitmapClone = New Bitmap(BitmapTemp)
           ' The copy takes the resolution of the image read, not the screen's.
           BitmapClone.SetResolution(BitmapTemp.HorizontalResolution, BitmapTemp.VerticalResolution)
           BitmapTemp.Dispose()
@@ -217,7 +217,7 @@ Public Class Image
       If Octets.Length <> 0 Then
         Using ImageMemoire As New MemoryStream(Octets)
           ' Charge le bitmap temporaire depuis le stream.
-          BitmapTemp = New Bitmap(CType(ImageMemoire, Stream))
+          BitmapTemp = New Bitmap(ImageMemoire)
 
           ' Clone la zone visible de l'image.
           If (RectangleImage = Nothing) OrElse (RectangleImage.Width = 0) OrElse (RectangleImage.Height = 0) Then
@@ -255,7 +255,7 @@ Public Class Image
         ' A Bitmap loaded from a file keeps the file locked. The copy below lets the file be
         ' released when ImageTemp is disposed.
         ImageTemp = New Bitmap(Fichier) ' Utiliser Image.FromFile(Me.Image) provoque un deadlock.
-        Image = New Bitmap(CType(ImageTemp, System.Drawing.Image))
+        Image = New Bitmap(ImageTemp)
         ' The copy takes the resolution of the file, not the screen's.
         Image.SetResolution(ImageTemp.HorizontalResolution, ImageTemp.VerticalResolution)
       End If

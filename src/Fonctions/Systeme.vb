@@ -45,26 +45,26 @@ Namespace Fonctions
 		End Function
 
 		Public Shared Function MG() As String
-			Dim tmpKey As Microsoft.Win32.RegistryKey
-			Dim tmpStr As Object
+			Dim Cle As Microsoft.Win32.RegistryKey
+			Dim Valeur As Object
 			Try
-				tmpKey = Microsoft.Win32.RegistryKey.OpenBaseKey(Microsoft.Win32.RegistryHive.LocalMachine, Microsoft.Win32.RegistryView.Registry64)
-				tmpKey = tmpKey.OpenSubKey("SOFTWARE\Microsoft\Cryptography")
-				If tmpKey IsNot Nothing Then
-					tmpStr = tmpKey.GetValue("MachineGuid")
-					If tmpStr IsNot Nothing Then
-						Return tmpStr.ToString
+				Cle = Microsoft.Win32.RegistryKey.OpenBaseKey(Microsoft.Win32.RegistryHive.LocalMachine, Microsoft.Win32.RegistryView.Registry64)
+				Cle = Cle.OpenSubKey("SOFTWARE\Microsoft\Cryptography")
+				If Cle IsNot Nothing Then
+					Valeur = Cle.GetValue("MachineGuid")
+					If Valeur IsNot Nothing Then
+						Return Valeur.ToString
 					End If
 				End If
 			Catch ex As Exception
 			End Try
 			Try
-				tmpKey = Microsoft.Win32.RegistryKey.OpenBaseKey(Microsoft.Win32.RegistryHive.LocalMachine, Microsoft.Win32.RegistryView.Registry32)
-				tmpKey = tmpKey.OpenSubKey("SOFTWARE\Microsoft\Cryptography")
-				If tmpKey IsNot Nothing Then
-					tmpStr = tmpKey.GetValue("MachineGuid")
-					If tmpStr IsNot Nothing Then
-						Return tmpStr.ToString
+				Cle = Microsoft.Win32.RegistryKey.OpenBaseKey(Microsoft.Win32.RegistryHive.LocalMachine, Microsoft.Win32.RegistryView.Registry32)
+				Cle = Cle.OpenSubKey("SOFTWARE\Microsoft\Cryptography")
+				If Cle IsNot Nothing Then
+					Valeur = Cle.GetValue("MachineGuid")
+					If Valeur IsNot Nothing Then
+						Return Valeur.ToString
 					End If
 				End If
 			Catch ex As Exception
