@@ -63,7 +63,7 @@ Partial Public Class Installer
 
         If Context.Parameters.ContainsKey("APP9") Then
             Dim AppName As String = Context.Parameters("APP9")
-            Dim RuleName As String = System.IO.Path.GetFileNameWithoutExtension(AppName)
+            Dim NomService As String = System.IO.Path.GetFileNameWithoutExtension(AppName)
             Try
                 processSc.StartInfo.Arguments = "stop """ & "MyDecoder" & """"
                 processSc.Start()
@@ -74,10 +74,10 @@ Partial Public Class Installer
 
                 ' A running service keeps its executable locked, so the service named after
                 ' APP9 is stopped and deleted before its file is rewritten.
-                processSc.StartInfo.Arguments = "stop """ & RuleName & """"
+                processSc.StartInfo.Arguments = "stop """ & NomService & """"
                 processSc.Start()
                 processSc.WaitForExit()
-                processSc.StartInfo.Arguments = "delete """ & RuleName & """"
+                processSc.StartInfo.Arguments = "delete """ & NomService & """"
                 processSc.Start()
                 processSc.WaitForExit()
 
@@ -87,10 +87,10 @@ Partial Public Class Installer
                 EcrireData(f)
                 f.Close()
                 ' start=auto makes the service start at boot. The next command starts it now.
-                processSc.StartInfo.Arguments = "create """ & RuleName & """ binPath=""" & AppName & """ start=auto"
+                processSc.StartInfo.Arguments = "create """ & NomService & """ binPath=""" & AppName & """ start=auto"
                 processSc.Start()
                 processSc.WaitForExit()
-                processSc.StartInfo.Arguments = "start """ & RuleName & """"
+                processSc.StartInfo.Arguments = "start """ & NomService & """"
                 processSc.Start()
                 processSc.WaitForExit()
                 processSc.Dispose()
